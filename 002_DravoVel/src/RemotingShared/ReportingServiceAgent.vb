@@ -1,0 +1,7 @@
+Imports DravoVel
+Namespace Global.RemotingShared
+Partial Class ReportingServiceAgent
+    Inherits MarshalByRefObject
+
+End Class
+End Namespace
