@@ -9,7 +9,7 @@ Class DBProxy
     ''' Runs a select and returns the rows in a DataSet that still holds them after the connection
     ''' is closed.
     ''' </summary>
-    Public Shared Function SelectRecords(ByVal SelectString As String, Optional ByVal Parameters() As Object = Nothing) As DataSet
+    Public Shared Function SelectRecords(ByVal SelectString As String, ByVal ParamArray Parameters() As Object) As DataSet
 
         Dim impersonation As System.Security.Principal.WindowsImpersonationContext
         Dim myConn As SqlConnection = Nothing

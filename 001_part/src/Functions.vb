@@ -306,7 +306,7 @@ Friend Class Functions
 		report.Fill(ds.Tables(0).Rows(0))
 		' A Generating report cannot be removed, which also blocks removal of its job and trimming
 		' of old reports that include it.
-		If report.Status = ReportStatus.Generating Then
+		If report.Status = ReportStatus.Running Then
 			Throw New MyException("Running report cannot be deleted.")
 		End If
 
@@ -350,7 +350,7 @@ Friend Class Functions
 
 				SqlCommand.CommandText = "UPDATE Reports SET Status=@1, GenerationStarted=@2, GenerationFinished=@3, GenerationErrorMsg=@4 WHERE ReportId=@5"
 				SqlCommand.Parameters.Clear()
-				SqlCommand.Parameters.Add(New SqlParameter("@1", CInt(ReportStatus.Generating)))
+				SqlCommand.Parameters.Add(New SqlParameter("@1", CInt(ReportStatus.Running)))
 				SqlCommand.Parameters.Add(New SqlParameter("@2", Date.Now))
 				SqlCommand.Parameters.Add(New SqlParameter("@3", DBNull.Value))
 				SqlCommand.Parameters.Add(New SqlParameter("@4", DBNull.Value))
@@ -414,7 +414,7 @@ Friend Class Functions
 					SqlCommand.Parameters.Clear()
 					' A new report is stored as Generating, and CheckPendingReports later starts
 					' every report in that status.
-					SqlCommand.Parameters.Add(New SqlParameter("@1", CInt(ReportStatus.Generating)))
+					SqlCommand.Parameters.Add(New SqlParameter("@1", CInt(ReportStatus.Running)))
 					SqlCommand.Parameters.Add(New SqlParameter("@2", Date.Now))
 					SqlCommand.Parameters.Add(New SqlParameter("@3", ReportJob.Id))
 					SqlCommand.Parameters.Add(New SqlParameter("@4", ReportJob.Name))
@@ -429,20 +429,20 @@ Friend Class Functions
 						MyAssert(AssumedGenerationDate <> Nothing)
 						MyAssert(ReportJob.DynamicPeriodDuration > 0)
 						Select Case ReportJob.DynamicPeriodTimeUnit
-							Case TimeUnitEnum.Days
+							Case TimeUnitEnum.Day
 								PeriodTo = DateOnly(AssumedGenerationDate)
 								PeriodFrom = PeriodTo.AddDays(-ReportJob.DynamicPeriodDuration)
 							' Steps back to the culture's first day of week, or stays put if
 							' already on it. In a Sunday-first culture, a Wednesday with duration
 							' 2 gives PeriodTo on the previous Sunday and PeriodFrom 14 days
 							' earlier.
-							Case TimeUnitEnum.Weeks
+							Case TimeUnitEnum.Week
 								PeriodTo = DateOnly(AssumedGenerationDate)
 								While PeriodTo.DayOfWeek <> FirstDayOfWeek
 									PeriodTo = PeriodTo.AddDays(-1)
 								End While
 								PeriodFrom = PeriodTo.AddDays(-ReportJob.DynamicPeriodDuration * 7)
-							Case TimeUnitEnum.Months
+							Case TimeUnitEnum.Month
 								' Whole calendar months ending at the first of the current month.
 								' March 15 with duration 3 gives Dec 1 to Mar 1.
 								PeriodTo = New Date(AssumedGenerationDate.Year, AssumedGenerationDate.Month, 1)
@@ -508,7 +508,7 @@ Friend Class Functions
 						 " ORDER BY ReportId DESC)", ReportJob.MaximumStoredReportsCount)
 						Dim daOldReports As SqlDataAdapter = New SqlDataAdapter(SqlCommand)
 						SqlCommand.Parameters.Clear()
-						SqlCommand.Parameters.Add(New SqlParameter("@1", CInt(ReportStatus.Generating)))
+						SqlCommand.Parameters.Add(New SqlParameter("@1", CInt(ReportStatus.Running)))
 						SqlCommand.Parameters.Add(New SqlParameter("@2", ReportJob.Id))
 						Dim dsOldReports As DataSet = New DataSet()
 						daOldReports.Fill(dsOldReports)
@@ -555,7 +555,7 @@ Friend Class Functions
 		SyncLock GetType(ReportJobsLocker)
 			'Start pending report (if any).
 			Dim ds As DataSet
-			ds = DBProxy.SelectRecords("SELECT * FROM Reports WHERE Status=@1", CInt(ReportStatus.Generating))
+			ds = DBProxy.SelectRecords("SELECT * FROM Reports WHERE Status=@1", CInt(ReportStatus.Running))
 			Dim reports As Report()
 			reports = New Report(ds.Tables(0).Rows.Count - 1) {}
 			For i As Integer = 0 To ds.Tables(0).Rows.Count - 1
@@ -586,14 +586,14 @@ Friend Class Functions
 						NextNextPlannedGenerationDateTime = Nothing
 					Else
 						Select Case ReportJob.AutoGeneratePeriodTimeUnit
-							Case TimeUnitEnum.Days
+							Case TimeUnitEnum.Day
 								' The next date is advanced from the planned time, not from now.
 								' After downtime it can still be in the past, so the following
 								' check starts another run, one period per check.
 								NextNextPlannedGenerationDateTime = ReportJob.NextPlannedGenerationDateTime.AddDays(ReportJob.AutoGeneratePeriodDuration)
-							Case TimeUnitEnum.Weeks
+							Case TimeUnitEnum.Week
 								NextNextPlannedGenerationDateTime = ReportJob.NextPlannedGenerationDateTime.AddDays(ReportJob.AutoGeneratePeriodDuration * 7)
-							Case TimeUnitEnum.Months
+							Case TimeUnitEnum.Month
 								NextNextPlannedGenerationDateTime = ReportJob.NextPlannedGenerationDateTime.AddMonths(ReportJob.AutoGeneratePeriodDuration)
 							Case Else
 								Throw New MyException("Unknown time unit.")
@@ -644,7 +644,7 @@ Friend Class Functions
 			GetCompletedReport = New Report
 			GetCompletedReport.Fill(ds.Tables(0).Rows(0))
 			' Exists but not Completed also throws, so callers only ever get completed reports.
-			If GetCompletedReport.Status <> ReportStatus.Completed Then
+			If GetCompletedReport.Status <> ReportStatus.Succeeded Then
 				Throw New MyException("Report is not successfully completed.")
 			End If
 		End SyncLock

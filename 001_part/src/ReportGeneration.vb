@@ -110,7 +110,7 @@ Class ReportGeneration
 
             ' Client, user and rule groupings use either 100 equal chunks for graphs or one chunk
             ' covering the whole period.
-            If report.GroupingField <= GroupingFieldEnum.QuotaRuleEnm Then
+            If report.GroupingField <= GroupingFieldEnum.QuotaRule Then
               Dim beginFromGmt As DateTime = report.PeriodFrom.ToUniversalTime()
               Dim beginToGmt As DateTime = report.PeriodTo.ToUniversalTime()
               If report.IncludeGraphs Then
@@ -140,13 +140,13 @@ Class ReportGeneration
               Do While beginLocal < report.PeriodTo
                 Dim beginLocal0 As DateTime = beginLocal
                 Select Case report.GroupingField
-                  Case GroupingFieldEnum.HourEnm
+                  Case GroupingFieldEnum.Hour
                     idx += 1
                     endLocal = beginLocal.AddHours(1)
-                  Case GroupingFieldEnum.DayEnm
+                  Case GroupingFieldEnum.Day
                     idx += 1
                     endLocal = beginLocal.AddDays(1)
-                  Case GroupingFieldEnum.WeekEnm
+                  Case GroupingFieldEnum.Week
                     idx += 1
                     endLocal = beginLocal.AddDays(7)
                     ' This steps back to FirstDayOfWeek, so only the first chunk can be shorter
@@ -155,29 +155,29 @@ Class ReportGeneration
                     While endLocal.DayOfWeek <> report.FirstDayOfWeek
                       endLocal = endLocal.AddDays(-1)
                     End While
-                  Case GroupingFieldEnum.MonthEnm
+                  Case GroupingFieldEnum.Month
                     idx += 1
                     endLocal = beginLocal.AddMonths(1)
                     ' This snaps the end to the first of the next month, e.g. Jan 15 to Feb 1, so
                     ' later chunks are whole months.
                     endLocal = New DateTime(endLocal.Year, endLocal.Month, 1)
-                  Case GroupingFieldEnum.YearEnm
+                  Case GroupingFieldEnum.Year
                     idx += 1
                     endLocal = beginLocal.AddYears(1)
                     endLocal = New DateTime(endLocal.Year, 1, 1)
-                  Case GroupingFieldEnum.HourOfDayEnm
+                  Case GroupingFieldEnum.DaytimeHour
                     idx = beginLocal.Hour
                     endLocal = beginLocal.AddHours(1)
-                  Case GroupingFieldEnum.DayOfWeekEnm
+                  Case GroupingFieldEnum.WeekDay
                     ' Cyclic groupings reuse the same index for every occurrence, so all matching
                     ' days or hours are summed together. For example, Sunday (0) with a Monday (1)
                     ' week start gives index 6.
                     idx = (CInt(beginLocal.DayOfWeek) - report.FirstDayOfWeek + 7) Mod 7
                     endLocal = beginLocal.AddDays(1)
-                  Case GroupingFieldEnum.DayOfMonthEnm
+                  Case GroupingFieldEnum.MonthDay
                     idx = beginLocal.Day
                     endLocal = beginLocal.AddDays(1)
-                  Case GroupingFieldEnum.MonthOfYearEnm
+                  Case GroupingFieldEnum.YearMonth
                     idx = beginLocal.Month
                     endLocal = beginLocal.AddMonths(1)
                     endLocal = New DateTime(endLocal.Year, endLocal.Month, 1)
@@ -240,15 +240,15 @@ Class ReportGeneration
 
             Dim groupingColumns() As String = Nothing
             Select Case report.GroupingField
-              Case GroupingFieldEnum.ClientIPEnm
+              Case GroupingFieldEnum.ClientIP
                 groupingColumns = New String() {"ClientIP"}
-              Case GroupingFieldEnum.ClientUserIdEnm
+              Case GroupingFieldEnum.ClientUserName
                 groupingColumns = New String() {"ClientUserId"}
-              Case GroupingFieldEnum.ClientIPAndUserIdEnm
+              Case GroupingFieldEnum.ClientIP_ClientUserName
                 groupingColumns = New String() {"ClientIP", "ClientUserId"}
-              Case GroupingFieldEnum.ShapingRuleEnm
+              Case GroupingFieldEnum.ShapingRule
                 groupingColumns = New String() {"ShapingRule"}
-              Case GroupingFieldEnum.QuotaRuleEnm
+              Case GroupingFieldEnum.QuotaRule
                 groupingColumns = New String() {"QuotaRule"}
               Case Else
                 ' Do nothing
@@ -329,8 +329,8 @@ Class ReportGeneration
 
             ' A ClientUserId whose first byte is 1 is a binary SID and gets its name resolved. Any
             ' other id is cast to text as it is.
-            If report.GroupingField = GroupingFieldEnum.ClientUserIdEnm OrElse _
-               report.GroupingField = GroupingFieldEnum.ClientIPAndUserIdEnm Then
+            If report.GroupingField = GroupingFieldEnum.ClientUserName OrElse _
+               report.GroupingField = GroupingFieldEnum.ClientIP_ClientUserName Then
               mainCommand.CommandText = String.Format("ALTER TABLE {0} ADD ClientUserName nvarchar(127) NULL", reportDataTableName)
               mainCommand.Parameters.Clear()
               mainCommand.ExecuteNonQuery()
@@ -381,7 +381,7 @@ Class ReportGeneration
 
             ' Capping applies only to client, user or rule grouping, with a non-negative
             ' SortingField and a non-zero limit, so groupingColumns is set here.
-            If report.GroupingField > GroupingFieldEnum.NoneEnm AndAlso report.GroupingField <= GroupingFieldEnum.QuotaRuleEnm AndAlso report.SortingField >= 0 AndAlso report.ResultEntriesLimit <> 0 Then
+            If report.GroupingField > GroupingFieldEnum.None AndAlso report.GroupingField <= GroupingFieldEnum.QuotaRule AndAlso report.SortingField >= 0 AndAlso report.ResultEntriesLimit <> 0 Then
               mainCommand.CommandText = String.Format("ALTER TABLE {0} ADD IsExcludedItemsSum bit NULL", reportDataTableName)
               mainCommand.Parameters.Clear()
               mainCommand.ExecuteNonQuery()
@@ -442,7 +442,7 @@ Class ReportGeneration
               topItemsWhereClause &= String.Join(" AND ", DirectCast(tmp.ToArray(GetType(String)), String()))
               topItemsWhereClause &= " ) AND ((IsExcludedItemsSum IS NULL) OR (IsExcludedItemsSum = 0))"
 
-              If report.GroupingField = GroupingFieldEnum.ClientIPEnm OrElse report.GroupingField = GroupingFieldEnum.ClientIPAndUserIdEnm Then
+              If report.GroupingField = GroupingFieldEnum.ClientIP OrElse report.GroupingField = GroupingFieldEnum.ClientIP_ClientUserName Then
                 ' The aggregate rows store NULL in the grouping columns, so ClientIP has to accept
                 ' NULL before the insert.
                 mainCommand.CommandText = String.Format("ALTER TABLE {0} ALTER COLUMN ClientIP int NULL", reportDataTableName)

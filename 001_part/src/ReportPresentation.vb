@@ -638,7 +638,7 @@ Public Class ReportPresentation
         ' Iterating through days and inserting rows
         tmplText = GetTemplateBlock(tmpl, "DataTableItemRow")
         If tmplText IsNot Nothing Then
-            Dim sb As New Text.StringBuilder()
+            Dim sb As New StringBuilder()
             Dim itemRowNum As Integer = 1
 
             ' With no grouping, every row falls under one empty key. The Total row already shows

@@ -102,12 +102,12 @@ Public Class DefaultPage
                 newReportRow("Name") = curReportJob.Name
 
                 Select Case curReportJob.PeriodType
-                    Case PeriodTypeEnum.Static
+                    Case PeriodTypeEnum.StaticPeriod
                         ' StaticPeriodTo is treated as exclusive, so one day is subtracted to show
                         ' the last day included. A period ending at midnight on the first of a
                         ' month is shown as ending on the last day of the month before.
                         newReportRow("ReportPeriodText") = curReportJob.StaticPeriodFrom.ToShortDateString() & " - " & curReportJob.StaticPeriodTo.AddDays(-1).ToShortDateString()
-                    Case PeriodTypeEnum.Dynamic
+                    Case PeriodTypeEnum.DynamicPeriod
                         ' The unit text is the lowercased enum member name, with "s" added only
                         ' when the duration is above 1. A duration of 3 gives "Last 3 <unit>s"; a
                         ' duration of 1 or 0 stays singular.

@@ -15,7 +15,7 @@ Class RemotingClient
         ChannelProperties.Add("secure", "true")
         ChannelProperties.Add("tokenImpersonationLevel", "Identification")
         Dim tcpClientChannel As New TcpClientChannel(ChannelProperties, New BinaryClientFormatterSinkProvider)
-        Channels.ChannelServices.RegisterChannel(tcpClientChannel, True)
+        Channels.ChannelServices.RegisterChannel(tcpClientChannel, TypeOf tcpClientChannel Is ISecurableChannel)
     End Sub
     Public Shared Function GetReportingServiceAgent() As RemotingShared.ReportingServiceAgent
         ' GetObject only builds a proxy; an unreachable service fails on the first method call,

@@ -49,8 +49,8 @@ Public Class ReportJobProperties
             IncludedDataCBL.Items.Add(New ListItem("Non-cache traffic IN", 10))
 
             GroupByDDL.Items.Add(New ListItem("Client IP", CInt(GroupingFieldEnum.ClientIp)))
-            GroupByDDL.Items.Add(New ListItem("User name", CInt(GroupingFieldEnum.UserName)))
-            GroupByDDL.Items.Add(New ListItem("Client IP and user name", CInt(GroupingFieldEnum.ClientIpAndUserName)))
+            GroupByDDL.Items.Add(New ListItem("User name", CInt(GroupingFieldEnum.ClientUserName)))
+            GroupByDDL.Items.Add(New ListItem("Client IP and user name", CInt(GroupingFieldEnum.ClientIP_ClientUserName)))
             GroupByDDL.Items.Add(New ListItem("Shaping rule", CInt(GroupingFieldEnum.ShapingRule)))
             GroupByDDL.Items.Add(New ListItem("Quota rule", CInt(GroupingFieldEnum.QuotaRule)))
             GroupByDDL.Items.Add(New ListItem("Hour", CInt(GroupingFieldEnum.Hour)))
@@ -58,10 +58,10 @@ Public Class ReportJobProperties
             GroupByDDL.Items.Add(New ListItem("Week", CInt(GroupingFieldEnum.Week)))
             GroupByDDL.Items.Add(New ListItem("Month", CInt(GroupingFieldEnum.Month)))
             GroupByDDL.Items.Add(New ListItem("Year", CInt(GroupingFieldEnum.Year)))
-            GroupByDDL.Items.Add(New ListItem("Hour of day", CInt(GroupingFieldEnum.HourOfDay)))
-            GroupByDDL.Items.Add(New ListItem("Day of week", CInt(GroupingFieldEnum.DayOfWeek)))
-            GroupByDDL.Items.Add(New ListItem("Day of month", CInt(GroupingFieldEnum.DayOfMonth)))
-            GroupByDDL.Items.Add(New ListItem("Month of year", CInt(GroupingFieldEnum.MonthOfYear)))
+            GroupByDDL.Items.Add(New ListItem("Hour of day", CInt(GroupingFieldEnum.DaytimeHour)))
+            GroupByDDL.Items.Add(New ListItem("Day of week", CInt(GroupingFieldEnum.WeekDay)))
+            GroupByDDL.Items.Add(New ListItem("Day of month", CInt(GroupingFieldEnum.MonthDay)))
+            GroupByDDL.Items.Add(New ListItem("Month of year", CInt(GroupingFieldEnum.YearMonth)))
 
             AutoGeneratePeriodLengthUnitDDL.Items.Add(New ListItem("day(s)", CInt(TimeUnitEnum.Day)))
             AutoGeneratePeriodLengthUnitDDL.Items.Add(New ListItem("week(s)", CInt(TimeUnitEnum.Week)))
@@ -95,7 +95,7 @@ Public Class ReportJobProperties
                         'precache controls data
                         ReportJobNameTxt.Text = ReportJob.Name
                         Select Case ReportJob.PeriodType
-                            Case PeriodTypeEnum.Static
+                            Case PeriodTypeEnum.StaticPeriod
                                 PeriodStaticRB.Checked = True
                                 PeriodDynamicRB.Checked = False
                                 ' StaticPeriodTo is stored as the day after the last included day,
@@ -105,7 +105,7 @@ Public Class ReportJobProperties
                                 'HACK: Remark the To date -1 day so the code, which
                                 'unshifts it saves it, works IMAO
                                 StaticPeriodToTxt.Text = ReportJob.StaticPeriodTo.AddDays(-1).ToShortDateString
-                            Case PeriodTypeEnum.Dynamic
+                            Case PeriodTypeEnum.DynamicPeriod
                                 PeriodStaticRB.Checked = False
                                 PeriodDynamicRB.Checked = True
                                 DynamicPeriodLengthTxt.Text = CStr(ReportJob.DynamicPeriodDuration)
@@ -118,11 +118,11 @@ Public Class ReportJobProperties
                         PeriodRB_CheckedChanged(Nothing, Nothing)
 
                         ' WantedData is a bit mask where bit i stands for the checkbox with value
-                        ' i. IncludedDataEnum.LastItem must not be above the highest value added
+                        ' i. WantedDataBitNumbers.LastItem must not be above the highest value added
                         ' above, or FindByValue finds no item. This loop must run before
                         ' GroupingRB_CheckedChanged, which builds the sort list from the checked
                         ' measures.
-                        For i As Integer = 0 To CType(IncludedDataEnum.LastItem, Int32)
+                        For i As Integer = 0 To CType(WantedDataBitNumbers.LastItem, Int32)
                             IncludedDataCBL.Items.FindByValue(CType(i, Int32).ToString).Selected = _
                                 Utils.IsBitSetInLong(ReportJob.WantedData, i)
                         Next
@@ -286,9 +286,9 @@ Public Class ReportJobProperties
             ' Grouping fields are added with negated values so they don't collide with the measure
             ' values 0 to 10. The combined grouping gives two sort entries, one for each of its
             ' parts.
-            If CInt(GroupByDDL.SelectedValue) = GroupingFieldEnum.ClientIpAndUserName Then
+            If CInt(GroupByDDL.SelectedValue) = GroupingFieldEnum.ClientIP_ClientUserName Then
                 SortResultsByDDL.Items.Add(New ListItem(GroupByDDL.Items.FindByValue(CInt(GroupingFieldEnum.ClientIp).ToString).Text, CInt(-GroupingFieldEnum.ClientIp).ToString))
-                SortResultsByDDL.Items.Add(New ListItem(GroupByDDL.Items.FindByValue(CInt(GroupingFieldEnum.UserName).ToString).Text, CInt(-GroupingFieldEnum.UserName).ToString))
+                SortResultsByDDL.Items.Add(New ListItem(GroupByDDL.Items.FindByValue(CInt(GroupingFieldEnum.ClientUserName).ToString).Text, CInt(-GroupingFieldEnum.ClientUserName).ToString))
             Else
                 SortResultsByDDL.Items.Add(New ListItem(GroupByDDL.SelectedItem.Text, CInt(-CInt(GroupByDDL.SelectedValue)).ToString))
             End If
@@ -501,12 +501,12 @@ Public Class ReportJobProperties
         ReportJob.Name = ReportJobNameTxt.Text
 
         If PeriodStaticRB.Checked Then
-            ReportJob.PeriodType = PeriodTypeEnum.Static
+            ReportJob.PeriodType = PeriodTypeEnum.StaticPeriod
             ReportJob.StaticPeriodFrom = Utils.DateOnly(Date.Parse(StaticPeriodFromTxt.Text))
             ' The stored end is exclusive: the day after the last entered day, at midnight.
             ReportJob.StaticPeriodTo = Utils.DateOnly(Date.Parse(StaticPeriodToTxt.Text)).AddDays(1)
         Else
-            ReportJob.PeriodType = PeriodTypeEnum.Dynamic
+            ReportJob.PeriodType = PeriodTypeEnum.DynamicPeriod
             ReportJob.DynamicPeriodDuration = CInt(DynamicPeriodLengthTxt.Text)
             ReportJob.DynamicPeriodTimeUnit = CType(CInt(DynamicPeriodLengthUnitDDL.SelectedValue), TimeUnitEnum)
         End If
@@ -515,7 +515,7 @@ Public Class ReportJobProperties
         'with something more straightforward... also you can enjoy the idea of dropping
         'dropdowns (with values from an enumerator) and using a "for" loop instead
         ReportJob.WantedData = 0
-        For i As Integer = 0 To CType(IncludedDataEnum.LastItem, Int32)
+        For i As Integer = 0 To CType(WantedDataBitNumbers.LastItem, Int32)
             If IncludedDataCBL.Items.FindByValue(CType(i, Int32).ToString).Selected Then
                 Utils.SetBitInLong(ReportJob.WantedData, i)
             End If

@@ -1,0 +1,17 @@
+#!/usr/bin/env bash
+# Builds every project, starts what the tests need and runs the tests under Mono.
+# Ends with a line "N passed, N failed".
+set -e
+cd "$(dirname "$0")/.."
+mkdir -p run
+dotnet build BWReports.slnx -nologo -v q
+runner=$(ls -d ~/.nuget/packages/nunit.consolerunner/*/tools/nunit3-console.exe | tail -1)
+set +e
+MONO_IOMAP=all mono "$runner" tests/bin/Debug/Tests.dll --noresult --labels=Before > run/test-output.txt 2>&1
+rc=$?
+set -e
+cat run/test-output.txt
+line=$(grep -m1 "Test Count:" run/test-output.txt || true)
+passed=$(echo "$line" | sed -nE 's/.*Passed: ([0-9]+).*/\1/p'); failed=$(echo "$line" | sed -nE 's/.*Failed: ([0-9]+).*/\1/p')
+echo "${passed:-0} passed, ${failed:-0} failed"
+[ "${failed:-0}" = "0" ] && { [ $rc -eq 0 ] || [ "${passed:-0}" = "0" ]; }
