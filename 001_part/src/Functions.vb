@@ -24,8 +24,9 @@ Friend Class Functions
 			' Nothing.
 			ReportJobs_GetAll = New ReportJob(ds.Tables(0).Rows.Count - 1) {}
 			For i As Integer = 0 To ds.Tables(0).Rows.Count - 1
-				ReportJobs_GetAll(i) = New ReportJob
-				ReportJobs_GetAll(i).Fill(ds.Tables(0).Rows(i))
+				Dim job As New ReportJob
+				job.Fill(ds.Tables(0).Rows(i))
+				ReportJobs_GetAll.SetValue(job, i)
 			Next
 		End SyncLock
 	End Function
@@ -263,8 +264,9 @@ Friend Class Functions
 
 			Reports_GetAll = New Report(ds.Tables(0).Rows.Count - 1) {}
 			For i As Integer = 0 To ds.Tables(0).Rows.Count - 1
-				Reports_GetAll(i) = New Report
-				Reports_GetAll(i).Fill(ds.Tables(0).Rows(i))
+				Dim report As New Report
+				report.Fill(ds.Tables(0).Rows(i))
+				Reports_GetAll.SetValue(report, i)
 			Next
 		End SyncLock
 	End Function
