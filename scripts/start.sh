@@ -49,6 +49,13 @@ if "DbServer" not in have:
     tree.write(path, encoding="utf-8", xml_declaration=True)
 PY
 
+# An SMTP server that prints what it receives (run/smtp.log), for mail jobs.
+if ! listening 2525; then
+  nohup /usr/bin/python3 -u -m smtpd -n -c DebuggingServer 127.0.0.1:2525 > "$run/smtp.log" 2>&1 &
+  echo $! > "$run/smtp.pid"
+  wait_port 2525
+fi
+
 # The reporting service (remoting on tcp 59123).
 if ! listening 59123; then
   (cd "$svcdir" && mono-service -l:"$run/service.lock" -d:"$svcdir" BWReportsSvc.exe)
@@ -56,4 +63,5 @@ if ! listening 59123; then
 fi
 echo "Service running (tcp://localhost:59123/BWReportingService). Stop it: kill \$(cat $run/service.lock)"
 echo "SQL Server stand-in on 127.0.0.1:1433. Stop it: kill \$(cat $run/sqlserver.pid)"
-echo "Event log entries: $run/eventlog"
+echo "SMTP server on 127.0.0.1:2525 (mail in $run/smtp.log). Stop it: kill \$(cat $run/smtp.pid)"
+echo "Event log entries: $run/eventlog. Stop everything: bash scripts/stop.sh"

@@ -5,6 +5,8 @@ set -e
 cd "$(dirname "$0")/.."
 mkdir -p run
 dotnet build BWReports.slnx -nologo -v q
+bash scripts/start.sh
+trap 'bash scripts/stop.sh' EXIT
 runner=$(ls -d ~/.nuget/packages/nunit.consolerunner/*/tools/nunit3-console.exe | tail -1)
 set +e
 MONO_IOMAP=all mono "$runner" tests/bin/Debug/Tests.dll --noresult --labels=Before > run/test-output.txt 2>&1

@@ -94,3 +94,82 @@ Public Module Service
         Return WaitForReport(Agent().Reports_GetAll().Where(Function(r) r.ReportJobId = job.Id).Max(Function(r) r.ReportId))
     End Function
 End Module
+
+''' <summary>Test data in the Stats table and the service's own process.</summary>
+Public Module Data
+    ''' <summary>Empties Stats between from and till (GMT) so that each test owns its period.</summary>
+    Public Sub ClearStats(ByVal from As Date, ByVal till As Date)
+        Sql("DELETE FROM Stats WHERE PeriodStartTimeGMT >= @1 AND PeriodStartTimeGMT < @2", from, till)
+    End Sub
+
+    Public Sub AddStats(ByVal startGmt As Date, ByVal ip As String, ByVal recvd As Long, Optional ByVal userId As Byte() = Nothing, Optional ByVal sent As Long = 0)
+        Dim bytes As Byte() = Net.IPAddress.Parse(ip).GetAddressBytes()
+        Array.Reverse(bytes)
+        Sql("INSERT INTO Stats (PeriodStartTimeGMT, PeriodDurationSeconds, ClientIP, ClientUserId, ShapingRule, QuotaRule, TotalBytesSent, TotalBytesRecvd, CacheBytesRecvd, QuotedBytesSent, QuotedBytesRecvd) " &
+            "VALUES (@1, 600, @2, @3, 'Shape', 'Quota', @4, @5, 0, 0, 0)", startGmt, BitConverter.ToInt32(bytes, 0), If(userId, CType(DBNull.Value, Object)), sent, recvd)
+    End Sub
+
+    ''' <summary>The table row of the report HTML that holds text.</summary>
+    Public Function RowWith(ByVal html As String, ByVal text As String) As String
+        Return html.Split(New String() {"<tr"}, StringSplitOptions.None).First(Function(r) r.Contains(text))
+    End Function
+
+    ''' <summary>Stops the service (kill of the pid in its lock file) and starts it again.</summary>
+    Public Sub RestartService(Optional ByVal whileStopped As Action = Nothing)
+        Dim pid As Integer = CInt(IO.File.ReadAllText("run/service.lock").Trim())
+        Process.GetProcessById(pid).Kill()
+        Process.GetProcessById(pid).WaitForExit(10000)
+        IO.File.Delete("run/service.lock")
+        If whileStopped IsNot Nothing Then whileStopped()
+        Process.Start("bash", "scripts/start.sh").WaitForExit()
+    End Sub
+End Module
+
+''' <summary>A one-message SMTP server on a free loopback port, for the mail tests.</summary>
+Public Class SmtpListener
+    Private ReadOnly m_Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+    Private ReadOnly m_Worker As Threading.Tasks.Task(Of String)
+
+    Public Sub New()
+        m_Listener.Start()
+        m_Worker = Threading.Tasks.Task.Run(AddressOf Receive)
+    End Sub
+
+    Public ReadOnly Property Port As Integer
+        Get
+            Return CType(m_Listener.LocalEndpoint, Net.IPEndPoint).Port
+        End Get
+    End Property
+
+    ''' <summary>The whole conversation the client sent, DATA included.</summary>
+    Public Function Conversation(ByVal seconds As Integer) As String
+        If Not m_Worker.Wait(seconds * 1000) Then Throw New TimeoutException("no mail arrived")
+        Return m_Worker.Result
+    End Function
+
+    Private Function Receive() As String
+        Using client As Net.Sockets.TcpClient = m_Listener.AcceptTcpClient()
+            Dim reader As New IO.StreamReader(client.GetStream())
+            Dim writer As New IO.StreamWriter(client.GetStream()) With {.AutoFlush = True, .NewLine = vbCrLf}
+            Dim received As New Text.StringBuilder()
+            writer.WriteLine("220 test")
+            Dim inData As Boolean = False
+            Do
+                Dim line As String = reader.ReadLine()
+                If line Is Nothing Then Exit Do
+                received.AppendLine(line)
+                If inData Then
+                    If line = "." Then inData = False : writer.WriteLine("250 queued")
+                ElseIf line.StartsWith("DATA", StringComparison.OrdinalIgnoreCase) Then
+                    inData = True : writer.WriteLine("354 go on")
+                ElseIf line.StartsWith("QUIT", StringComparison.OrdinalIgnoreCase) Then
+                    writer.WriteLine("221 bye") : Exit Do
+                Else
+                    writer.WriteLine("250 ok")
+                End If
+            Loop
+            m_Listener.Stop()
+            Return received.ToString()
+        End Using
+    End Function
+End Class

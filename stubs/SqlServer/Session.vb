@@ -22,6 +22,7 @@ Class Session
     Private m_Out As New MemoryStream
     Private m_PacketSize As Integer = 4096
     Private m_Pg As NpgsqlConnection
+    Private m_Database As String
     Private m_Tran As NpgsqlTransaction
     Private m_TranId As Long
     Private m_Running As NpgsqlCommand
@@ -158,6 +159,7 @@ Class Session
         End If
         Try
             m_Pg = OpenDatabase(database)
+            m_Database = database
             LoadBitColumns()
         Catch ex As PostgresException
             WriteError(4060, "Cannot open database """ & database & """ requested by the login. The login failed.", 11)
@@ -317,7 +319,17 @@ Class Session
                     m_Attention = False
                 End SyncLock
                 Try
-                    Using rdr As NpgsqlDataReader = cmd.ExecuteReader()
+                    ' SqlClient (Mono) can send its ATTENTION only between two reads of the answer, so
+                    ' while the statement runs a packet that restates the current database goes out now and then.
+                    Dim running As Task(Of NpgsqlDataReader) = Task.Run(Function() cmd.ExecuteReader())
+                    Do Until running.Wait(250)
+                        Dim pending As MemoryStream = m_Out
+                        m_Out = New MemoryStream
+                        WriteEnvChange(1, BVarchar(m_Database), BVarchar(m_Database))
+                        Send(False)
+                        m_Out = pending
+                    Loop
+                    Using rdr As NpgsqlDataReader = running.Result
                         Do
                             If rdr.FieldCount > 0 Then
                                 Dim rows As Long = WriteResultSet(rdr)
@@ -333,23 +345,32 @@ Class Session
                 End Try
             End Using
             If sql.Contains("tsqlbit") Then LoadBitColumns()
+        Catch wrapped As AggregateException When wrapped.InnerException IsNot Nothing
+            Return Failed(wrapped.InnerException, mark, inProc)
         Catch ex As Exception When TypeOf ex Is PostgresException OrElse TypeOf ex Is TSqlException OrElse TypeOf ex Is NpgsqlException
-            m_Out.SetLength(mark)
-            If m_Attention Then
-                WriteDone(&HFD, DoneAttention, 0, 0)
-            ElseIf TypeOf ex Is PostgresException Then
-                WriteError(ErrorNumber(ex), DirectCast(ex, PostgresException).MessageText, 16)
-            ElseIf TypeOf ex Is TSqlException Then
-                WriteError(DirectCast(ex, TSqlException).Number, ex.Message, 16)
-            Else
-                WriteError(50000, ex.Message, 16)
-            End If
-            If Not m_Attention Then WriteDone(If(inProc, &HFE, &HFD), DoneError, 0, 0)
-            Return False
+            Return Failed(ex, mark, inProc)
         End Try
         If inProc Then WriteReturnStatus()
         If closeProc Then WriteDone(If(inProc, &HFE, &HFD), 0, 0, 0)
         Return True
+    End Function
+
+    ''' <summary>Replaces what the failed statement wrote with its error, or with the answer to an ATTENTION.</summary>
+    Private Function Failed(ByVal ex As Exception, ByVal mark As Long, ByVal inProc As Boolean) As Boolean
+        m_Out.SetLength(mark)
+        If m_Attention Then
+            WriteDone(&HFD, DoneAttention, 0, 0)
+            Return False
+        End If
+        If TypeOf ex Is PostgresException Then
+            WriteError(ErrorNumber(DirectCast(ex, PostgresException)), DirectCast(ex, PostgresException).MessageText, 16)
+        ElseIf TypeOf ex Is TSqlException Then
+            WriteError(DirectCast(ex, TSqlException).Number, ex.Message, 16)
+        Else
+            WriteError(50000, ex.Message, 16)
+        End If
+        WriteDone(If(inProc, &HFE, &HFD), DoneError, 0, 0)
+        Return False
     End Function
 
     ''' <summary>SQL Server's numbers for the PostgreSQL errors that the project or SqlClient read.</summary>
