@@ -61,6 +61,21 @@ if ! listening 59123; then
   (cd "$svcdir" && mono-service -l:"$run/service.lock" -d:"$svcdir" BWReportsSvc.exe)
   wait_port 59123
 fi
+# The web front: fastcgi-mono-server4 on 127.0.0.1:9000 behind nginx on 127.0.0.1:8080.
+web=$root/002_DravoVel
+if ! listening 9000; then
+  nohup fastcgi-mono-server4 /applications=/:"$web/src/" /socket=tcp:127.0.0.1:9000 > "$run/web.log" 2>&1 &
+  echo $! > "$run/web.pid"
+  wait_port 9000
+fi
+if ! listening 8080; then
+  mkdir -p "$run/nginx-tmp"
+  sed -e "s|@WEBROOT@|$web/src|g" -e "s|@RUN@|$run|g" "$web/nginx.conf" > "$run/nginx.conf"
+  nginx -c "$run/nginx.conf"
+  wait_port 8080
+fi
+
+echo "Web front: http://127.0.0.1:8080/ (fastcgi-mono-server4 pid in $run/web.pid, nginx pid in $run/nginx.pid)"
 echo "Service running (tcp://localhost:59123/BWReportingService). Stop it: kill \$(cat $run/service.lock)"
 echo "SQL Server stand-in on 127.0.0.1:1433. Stop it: kill \$(cat $run/sqlserver.pid)"
 echo "SMTP server on 127.0.0.1:2525 (mail in $run/smtp.log). Stop it: kill \$(cat $run/smtp.pid)"
