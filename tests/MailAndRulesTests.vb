@@ -5,7 +5,7 @@
     End Sub
 
     <Test()> Public Sub S5_MailedReportArrivesAsMhtAttachment()
-        Dim report As Report = RunJob(SaveJob("S5 mail"))
+        Dim report As Report = RunJob(SaveJob("S5 mail", Sub(j) j.IncludeGraphs = True))
         Dim smtp As New SmtpListener()
         Agent().SaveSmtpSettings("127.0.0.1", smtp.Port, "", Nothing, "reports@localhost")
         Try
@@ -17,6 +17,7 @@
             Dim mht As String = Text.Encoding.UTF8.GetString(Convert.FromBase64String(Text.RegularExpressions.Regex.Replace(attachment, "\s", "")))
             StringAssert.Contains("Content-Type: multipart/related", mht)
             StringAssert.Contains("Content-Type: text/html", mht)
+            StringAssert.Contains("Content-Type: image/png" & vbCrLf & "Content-Transfer-Encoding: base64" & vbCrLf & "Content-Location: Img_0.png", mht)
         Finally
             RestoreSmtp()
         End Try

@@ -22,6 +22,20 @@ Imports System.Security.Principal
         Assert.That(WaitForReport(id).Status, Iz.EqualTo(ReportStatus.Succeeded))
     End Sub
 
+    <Test()> Public Sub S1_StartsWithoutDatabaseSettingsAndLogsWhy()
+        Dim started As Date = Date.Now
+        Agent().SaveDatabaseSettings("", 1433, "BWReports", False, "bwreports", Nothing)
+        Try
+            RestartService()
+            Assert.That(Agent().GetPropValue("DBSchemaVersion"), [Is].Null)
+            Dim entries As IEnumerable(Of String) = IO.Directory.GetFiles("run/eventlog/Application").Where(Function(f) IO.File.GetLastWriteTime(f) >= started.AddSeconds(-1)).Select(AddressOf IO.File.ReadAllText)
+            Assert.That(entries.Any(Function(e) e.Contains("Failed to restart pending reports.") AndAlso e.Contains("Database connection is not configured")), [Is].True)
+        Finally
+            Agent().SaveDatabaseSettings("127.0.0.1", 1433, "BWReports", False, "bwreports", Nothing)
+        End Try
+        Assert.That(Agent().GetPropValue("DBSchemaVersion"), Iz.EqualTo("1"))
+    End Sub
+
     <Test()> Public Sub S2_DueScheduledJobMakesScheduledReportAndMovesNextRun()
         Dim planned As Date = Date.Now.AddSeconds(2)
         planned = New Date(planned.Ticks - planned.Ticks Mod TimeSpan.TicksPerSecond)

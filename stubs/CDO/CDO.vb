@@ -14,6 +14,7 @@ Namespace CDO
         Public Sub CreateMHTMLBody(ByVal url As String)
             Dim path As String = url
             If path.StartsWith("file://") Then path = path.Substring("file://".Length)
+            path = path.Replace("\"c, System.IO.Path.DirectorySeparatorChar)
             Dim html As String = File.ReadAllText(path, Encoding.UTF8)
             Dim dir As String = System.IO.Path.GetDirectoryName(path)
             Dim boundary As String = "----=_NextPart_" & Guid.NewGuid().ToString("N")
