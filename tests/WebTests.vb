@@ -207,13 +207,16 @@ Imports System.Text.RegularExpressions
         ' The next run of an automatic job may not be in the past, unless the stored schedule is unchanged.
         b.PostBack("Generation", Fields("Generation", "AutoGenerationRB", "AutoGenerateNextRunDateTxt", "01/01/2020", "AutoGenerateNextRunTimeTxt", "10:00"))
         StringAssert.Contains("The next run must not be in the past.", Regex.Replace(b.Html, "<span[^>]*display:none[^>]*>[^<]*</span>", ""))
+        ' A stored schedule in the past (not yet run) may be kept as it is, but not moved to another past time.
         Dim past As ReportJob = SaveJob("W6 past " & Guid.NewGuid().ToString("N"), Sub(j)
                                                                                       j.AutoGenerate = True
-                                                                                      j.NextPlannedGenerationDateTime = #1/1/2020 10:00:00 AM#
+                                                                                      j.NextPlannedGenerationDateTime = Date.Now.AddDays(1)
                                                                                   End Sub)
-        ' Saved while the service is not due to run it yet: a past date is due at once, so move it.
+        Sql("UPDATE ReportJobs SET NextPlannedGenerationDateTime = @1 WHERE Id = @2", #1/1/2020 10:00:00 AM#, past.Id)
         b.Get("ReportJobProperties.aspx?id=" & past.Id)
         StringAssert.DoesNotContain("The next run must not be in the past.", Regex.Replace(b.Html, "<span[^>]*display:none[^>]*>[^<]*</span>", ""))
+        b.PostBack("AutoGenerateNextRunTimeTxt", Fields("AutoGenerateNextRunTimeTxt", "11:00"))
+        StringAssert.Contains("The next run must not be in the past.", Regex.Replace(b.Html, "<span[^>]*display:none[^>]*>[^<]*</span>", ""))
     End Sub
 
     <Test()> Public Sub W6_SortOrderMovesClickedColumnFirst()

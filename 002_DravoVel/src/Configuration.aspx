@@ -2,6 +2,7 @@
 <!DOCTYPE html>
 <html>
 <head>
+  <meta charset="utf-8" />
   <title>Configuration</title>
   <link rel="stylesheet" href="styles.css" />
 </head>

@@ -2,6 +2,7 @@
 <!DOCTYPE html>
 <html>
 <head>
+  <meta charset="utf-8" />
   <title>Report Jobs</title>
   <link rel="stylesheet" href="styles.css" />
 </head>
