@@ -92,3 +92,42 @@
     End Sub
 
 End Class
+
+''' <summary>S6 through the stand-in's error mapping: PostgreSQL's disk_full arrives as SQL Server error 1105.</summary>
+<TestFixture()> Public Class DatabaseFullTests
+
+    ''' <summary>Runs PostgreSQL's own SQL on the service's database (the trigger is no T-SQL).</summary>
+    Private Shared Sub Psql(ByVal sql As String)
+        Dim info As New ProcessStartInfo("psql", "-v ON_ERROR_STOP=1 -q -h 127.0.0.1 -U bwreports -d bwreports") With {.UseShellExecute = False, .RedirectStandardInput = True}
+        info.EnvironmentVariables("PGPASSWORD") = "Reports-1"
+        Using p As Process = Process.Start(info)
+            p.StandardInput.Write(sql)
+            p.StandardInput.Close()
+            p.WaitForExit()
+            Assert.That(p.ExitCode, Iz.EqualTo(0), sql)
+        End Using
+    End Sub
+
+    <Test()> Public Sub S6_FullDatabaseDeletesOldestStatsAndRetriesOnce()
+        ClearStats(#1/1/2001#, #1/2/2001#)
+        For i As Integer = 0 To 39
+            AddStats(#1/1/2001#.AddMinutes(i), "10.0.0.1", 1)
+        Next
+        Dim total As Integer = CInt(Sql("SELECT COUNT(*) AS N FROM Stats").Rows(0)("N"))
+        Assert.That(total \ 20, Iz.LessThanOrEqualTo(40), "the oldest 5% must be this test's rows")
+        Dim job As ReportJob = SaveJob("S6 full")
+        ' The first insert of a report for this job fails as a full disk would; the retry succeeds.
+        Psql("CREATE SEQUENCE s6_seq; CREATE FUNCTION s6_full() RETURNS trigger LANGUAGE plpgsql AS $$ BEGIN " &
+             "IF NEW.reportjobname = 'S6 full' AND nextval('s6_seq') = 1 THEN RAISE EXCEPTION 'could not extend file' USING ERRCODE = 'disk_full'; END IF; RETURN NEW; END $$; " &
+             "CREATE TRIGGER s6_full BEFORE INSERT ON reports FOR EACH ROW EXECUTE FUNCTION s6_full();")
+        Try
+            Agent().ReportJobs_RunNow(job.Id)
+        Finally
+            Psql("DROP TRIGGER s6_full ON reports; DROP FUNCTION s6_full(); DROP SEQUENCE s6_seq;")
+        End Try
+        Assert.That(Agent().Reports_GetAll().Count(Function(r) r.ReportJobId = job.Id), Iz.EqualTo(1))
+        Assert.That(CInt(Sql("SELECT COUNT(*) AS N FROM Stats WHERE PeriodStartTimeGMT < @1", #1/2/2001#).Rows(0)("N")), Iz.EqualTo(40 - total \ 20))
+        Assert.That(IO.Directory.GetFiles("run/eventlog/Application").Any(Function(f) IO.File.ReadAllText(f).Contains("Old stats records (till")), [Is].True)
+    End Sub
+
+End Class
