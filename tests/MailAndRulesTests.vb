@@ -96,9 +96,9 @@ End Class
 ''' <summary>S6 through the stand-in's error mapping: PostgreSQL's disk_full arrives as SQL Server error 1105.</summary>
 <TestFixture()> Public Class DatabaseFullTests
 
-    ''' <summary>Runs PostgreSQL's own SQL on the service's database (the trigger is no T-SQL).</summary>
-    Private Shared Sub Psql(ByVal sql As String)
-        Dim info As New ProcessStartInfo("psql", "-v ON_ERROR_STOP=1 -q -h 127.0.0.1 -U bwreports -d bwreports") With {.UseShellExecute = False, .RedirectStandardInput = True}
+    ''' <summary>Runs PostgreSQL's own SQL (no T-SQL) on the service's database, or another one.</summary>
+    Public Shared Sub Psql(ByVal sql As String, Optional ByVal database As String = "bwreports")
+        Dim info As New ProcessStartInfo("psql", "-v ON_ERROR_STOP=1 -q -h 127.0.0.1 -U bwreports -d " & database) With {.UseShellExecute = False, .RedirectStandardInput = True}
         info.EnvironmentVariables("PGPASSWORD") = "Reports-1"
         Using p As Process = Process.Start(info)
             p.StandardInput.Write(sql)

@@ -44,6 +44,22 @@ Imports System.Text.RegularExpressions
         StringAssert.DoesNotContain("ReportItemRow", b.Html)
         b.Click(">" & job.Name & "<", "ExpandCollapseBtn")
         StringAssert.Contains("ViewReport.aspx?ReportId=" & report.ReportId, b.Html)
+        Dim unrun As ReportJob = SaveJob("W1 unrun " & Guid.NewGuid().ToString("N"))
+        b.Get("Default.aspx")
+        b.Click(">" & unrun.Name & "<", "ExpandCollapseBtn")
+        StringAssert.Contains("No reports were generated yet.", RowWith(b.Html.Substring(b.Html.IndexOf(unrun.Name)), "No reports"))
+    End Sub
+
+    <Test()> Public Sub W1_EmptyDatabaseShowsNoItemsRow()
+        DatabaseFullTests.Psql("DROP DATABASE IF EXISTS bwreportsempty WITH (FORCE); CREATE DATABASE bwreportsempty;", "postgres")
+        Dim apply As Process = Process.Start("dotnet", "stubs/SqlServer/bin/Debug/net10.0/SqlServerStandIn.dll --pg ""Host=127.0.0.1;Username=bwreports;Password=Reports-1"" --database BWReportsEmpty --script 001_part/src/Database.sql")
+        apply.WaitForExit()
+        Agent().SaveDatabaseSettings("127.0.0.1", 1433, "BWReportsEmpty", False, "bwreports", Nothing)
+        Try
+            StringAssert.Contains("No report jobs were found.", New Browser().Get("Default.aspx"))
+        Finally
+            Agent().SaveDatabaseSettings("127.0.0.1", 1433, "BWReports", False, "bwreports", Nothing)
+        End Try
     End Sub
 
     <Test()> Public Sub W1_NewerVersionShowsNoticeInHeader()

@@ -1,4 +1,5 @@
 <%@ Page Language="C#" AutoEventWireup="false" Inherits="DravoVel.DefaultPage" %>
+<%@ Register TagPrefix="dv" Namespace="DravoVel" Assembly="DravoVel" %>
 <!DOCTYPE html>
 <html>
 <head>
@@ -10,7 +11,7 @@
 <form id="Form1" method="post" runat="server">
 <%= TopBlock %>
 <h2>Report Jobs</h2>
-<asp:DataList ID="ReportJobsDataList" runat="server" Width="100%" CellPadding="0" CellSpacing="0">
+<dv:HeaderDataList ID="ReportJobsDataList" runat="server" Width="100%" CellPadding="0" CellSpacing="0">
   <HeaderTemplate>
     <table class="list">
       <tr class="header">
@@ -58,7 +59,7 @@
       </asp:TableRow>
       <asp:TableRow ID="ReportsListTR" runat="server">
         <asp:TableCell ColumnSpan="8" CssClass="reports">
-          <asp:DataList ID="ReportsDatalist" runat="server" Width="100%" CellPadding="0" CellSpacing="0">
+          <dv:HeaderDataList ID="ReportsDatalist" runat="server" Width="100%" CellPadding="0" CellSpacing="0">
             <HeaderTemplate>
               <table class="list">
                 <tr class="header"><td class="c-status"></td><td class="c-period">Report period</td><td class="c-mode">Run</td><td class="c-date">Started</td><td class="c-date">Finished</td><td>Status</td><td class="c-actions">Actions</td></tr>
@@ -94,12 +95,12 @@
                 </asp:TableRow>
               </table>
             </ItemTemplate>
-          </asp:DataList>
+          </dv:HeaderDataList>
         </asp:TableCell>
       </asp:TableRow>
     </table>
   </ItemTemplate>
-</asp:DataList>
+</dv:HeaderDataList>
 <%= BottomBlock %>
 </form>
 </body>

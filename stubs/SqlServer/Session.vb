@@ -41,7 +41,8 @@ Class Session
         Try
             For Each message As KeyValuePair(Of Byte, Byte()) In m_Messages.GetConsumingEnumerable()
                 Handle(message.Key, message.Value)
-                If m_Client.Client Is Nothing Then Exit For
+                ' A lost PostgreSQL connection ends this one too, so the client's pool drops it.
+                If m_Client.Client Is Nothing OrElse (m_Pg IsNot Nothing AndAlso m_Pg.State <> Data.ConnectionState.Open) Then Exit For
             Next
         Catch ex As Exception
             Console.Error.WriteLine("Session ended: " & ex.Message)
@@ -205,8 +206,8 @@ Class Session
         Else
             Dim procName As String = Utf16.GetString(data, pos, nameLength * 2).ToLowerInvariant()
             pos += nameLength * 2
+            ' The names of the procedure ids 10 to 15.
             procId = Array.IndexOf({"sp_executesql", "sp_prepare", "sp_execute", "sp_prepexec", "sp_prepexecrpc", "sp_unprepare"}, procName) + 10
-            If procId = 14 Then procId = 15
         End If
         pos += 2
         Dim names As New List(Of String), values As New List(Of Object)
@@ -352,6 +353,8 @@ Class Session
         End Try
         If inProc Then WriteReturnStatus()
         If closeProc Then WriteDone(If(inProc, &HFE, &HFD), 0, 0, 0)
+        ' An ATTENTION that came when the statement had finished anyway still gets its answer.
+        If m_Attention Then WriteDone(&HFD, DoneAttention, 0, 0)
         Return True
     End Function
 
