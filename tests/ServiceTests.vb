@@ -128,6 +128,25 @@ Imports System.Security.Principal
         StringAssert.Contains(">300<", RowWith(text, ">bob<"))
     End Sub
 
+    <Test()> Public Sub S3_EveryGroupingGivesTheSameTotal()
+        ClearStats(#9/1/2025#, #9/3/2025#)
+        AddStats(#9/1/2025 10:00:00 AM#, "10.0.0.1", 700, System.Text.Encoding.Unicode.GetBytes("ann"))
+        AddStats(#9/2/2025 11:55:00 PM#, "10.0.0.2", 600, sent:=5)
+        For Each grouping As GroupingFieldEnum In [Enum].GetValues(GetType(GroupingFieldEnum))
+            Dim report As Report = RunJob("S3 every " & grouping.ToString(), Sub(j)
+                                                                                  j.StaticPeriodFrom = #9/1/2025#
+                                                                                  j.StaticPeriodTo = #9/3/2025#
+                                                                                  j.WantedData = 1
+                                                                                  j.GroupingField = grouping
+                                                                                  j.IncludeGraphs = True
+                                                                                  If grouping <> GroupingFieldEnum.None AndAlso grouping < GroupingFieldEnum.Hour Then j.SortingField = 0 : j.ResultEntriesLimit = 1
+                                                                              End Sub)
+            Assert.That(report.Status, Iz.EqualTo(ReportStatus.Succeeded), grouping.ToString() & ": " & report.GenerationErrorMsg)
+            ' Half of the second row lies after the period: 300 of its 600 bytes count.
+            StringAssert.Contains(">1,000<", RowWith(Html(report), "Total"), grouping.ToString())
+        Next
+    End Sub
+
     <Test()> Public Sub S4_RenderedReportHasGraphImages()
         ClearStats(#6/1/2025#, #6/2/2025#)
         AddStats(#6/1/2025 6:00:00 AM#, "10.0.0.1", 1000, sent:=500)
