@@ -126,7 +126,9 @@ End Class
         End Try
         Assert.That(Agent().Reports_GetAll().Count(Function(r) r.ReportJobId = job.Id), Iz.EqualTo(1))
         Assert.That(CInt(Sql("SELECT COUNT(*) AS N FROM Stats WHERE PeriodStartTimeGMT < @1", #1/2/2001#).Rows(0)("N")), Iz.EqualTo(Math.Max(0, 40 - total \ 20)))
-        Assert.That(IO.Directory.GetFiles("run/eventlog/Application").Any(Function(f) IO.File.ReadAllText(f).Contains("Old stats records (till")), [Is].True)
+        Dim entries As String() = IO.Directory.GetFiles("run/eventlog/Application").Select(AddressOf IO.File.ReadAllText).ToArray()
+        Assert.That(entries.Any(Function(e) e.Contains("Old stats records (till")), [Is].True)
+        Assert.That(entries.Any(Function(e) e.Contains("Failed to defragment")), [Is].False)
     End Sub
 
 End Class
