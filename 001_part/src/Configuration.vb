@@ -4,10 +4,16 @@
 ''' </summary>
 Friend Class Configuration
 
+    Private Shared s_Config As Global.System.Configuration.Configuration
+
+    ''' <summary>The file is read once; SaveSettings keeps this copy and the file in step.</summary>
     Private Shared Function Open() As Global.System.Configuration.Configuration
-        Dim map As New Global.System.Configuration.ExeConfigurationFileMap()
-        map.ExeConfigFilename = GetType(Configuration).Assembly.Location & ".config"
-        Return Global.System.Configuration.ConfigurationManager.OpenMappedExeConfiguration(map, Global.System.Configuration.ConfigurationUserLevel.None)
+        If s_Config Is Nothing Then
+            Dim map As New Global.System.Configuration.ExeConfigurationFileMap()
+            map.ExeConfigFilename = GetType(Configuration).Assembly.Location & ".config"
+            s_Config = Global.System.Configuration.ConfigurationManager.OpenMappedExeConfiguration(map, Global.System.Configuration.ConfigurationUserLevel.None)
+        End If
+        Return s_Config
     End Function
 
     Friend Shared Function GetSetting(ByVal Name As String) As String
