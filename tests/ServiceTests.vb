@@ -28,8 +28,13 @@ Imports System.Security.Principal
         Try
             RestartService()
             Assert.That(Agent().GetPropValue("DBSchemaVersion"), [Is].Null)
-            Dim entries As IEnumerable(Of String) = IO.Directory.GetFiles("run/eventlog/Application").Where(Function(f) IO.File.GetLastWriteTime(f) >= started.AddSeconds(-1)).Select(AddressOf IO.File.ReadAllText)
-            Assert.That(entries.Any(Function(e) e.Contains("Failed to restart pending reports.") AndAlso e.Contains("Database connection is not configured")), [Is].True)
+            ' OnStart logs the failure only after it has opened the channel: wait a few seconds for the entry.
+            Dim logged As Func(Of Boolean) = Function() IO.Directory.GetFiles("run/eventlog/Application").Where(Function(f) IO.File.GetLastWriteTime(f) >= started.AddSeconds(-1)).Select(AddressOf IO.File.ReadAllText).Any(Function(e) e.Contains("Failed to restart pending reports.") AndAlso e.Contains("Database connection is not configured"))
+            Dim until As Date = Date.Now.AddSeconds(10)
+            Do Until logged() OrElse Date.Now > until
+                Threading.Thread.Sleep(200)
+            Loop
+            Assert.That(logged(), [Is].True)
         Finally
             Agent().SaveDatabaseSettings("127.0.0.1", 1433, "BWReports", False, "bwreports", Nothing)
         End Try
