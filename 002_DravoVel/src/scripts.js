@@ -17,6 +17,9 @@ myAttachEvent(window, 'onload', function () {
     if (left && top && (left.value || top.value)) window.scrollTo(parseInt(left.value || '0', 10), parseInt(top.value || '0', 10));
     var scrollInto = myField('myScrollIntoViewControlId');
     if (scrollInto && document.getElementById(scrollInto.value)) document.getElementById(scrollInto.value).scrollIntoView(false);
+    // Mono renders a disabled DropDownList with the class aspNetDisabled only, without the disabled
+    // attribute that ASP.NET writes; disable those lists here so the browser does as with ASP.NET.
+    Array.prototype.forEach.call(document.querySelectorAll('select.aspNetDisabled'), function (list) { list.disabled = true; });
     var focused = myField('myFocusedControl');
     if (focused && document.getElementById(focused.value)) document.getElementById(focused.value).focus();
     // __doPostBack calls form.onsubmit itself, so the handler goes there rather than to an event.
