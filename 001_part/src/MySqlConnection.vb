@@ -19,8 +19,14 @@ Class MySqlConnection
                 impersonation.Undo()
             End If
         End Try
-        ' Every new connection checks the schema version before callers use it.
-        DbConnectionHelper.CheckDBSchemaVersion(Me.CreateCommand)
+        ' Every new connection checks the schema version before callers use it. When the check
+        ' throws, no caller gets this object, so the connection is closed here.
+        Try
+            DbConnectionHelper.CheckDBSchemaVersion(Me.CreateCommand)
+        Catch
+            myConn.Close()
+            Throw
+        End Try
     End Sub
 
     Public Function CreateCommand() As SqlCommand

@@ -25,9 +25,15 @@ Class MySqlTransaction
                 impersonation.Undo()
             End If
         End Try
-        myTrans = myConn.BeginTransaction()
-        ' The schema check runs inside the transaction.
-        DbConnectionHelper.CheckDBSchemaVersion(Me.CreateCommand)
+        ' The schema check runs inside the transaction. When either throws, no caller gets this
+        ' object, so the connection is closed here, which also rolls the transaction back.
+        Try
+            myTrans = myConn.BeginTransaction()
+            DbConnectionHelper.CheckDBSchemaVersion(Me.CreateCommand)
+        Catch
+            myConn.Close()
+            Throw
+        End Try
     End Sub
 
     Public Function CreateCommand() As SqlCommand

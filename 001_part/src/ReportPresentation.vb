@@ -1400,6 +1400,10 @@ Public Class ReportPresentation
         Dim ms As New MemoryStream()
         bmp.Save(ms, ret.GetDotNetImageFormat)
         ret.ImgBuffer = ms.ToArray()
+        ms.Close()
+        gp.Dispose()
+        g.Dispose()
+        bmp.Dispose()
 
         ' Done
         Return ret
