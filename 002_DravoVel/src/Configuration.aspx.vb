@@ -86,9 +86,9 @@ Public Class Configuration
         Dim dbPassword As String = DBPasswordTxt.Text
 
         Dim dbPort As Integer = -1
-        ' An empty or non-numeric port stays -1 and is rejected. CInt rounds decimals, so "8080.6"
-        ' becomes 8081.
-        If IsNumeric(DBServerPortTxt.Text) Then dbPort = CInt(DBServerPortTxt.Text)
+        ' An empty or non-numeric port, or one beyond the Integer range, stays -1 and is rejected.
+        ' CInt rounds decimals, so "8080.6" becomes 8081.
+        If IsNumeric(DBServerPortTxt.Text) AndAlso Math.Abs(CDbl(DBServerPortTxt.Text)) <= Integer.MaxValue Then dbPort = CInt(DBServerPortTxt.Text)
         If dbPort < 0 OrElse dbPort > 65535 Then
             ShowAlert("Invalid port number.")
             Exit Sub
@@ -116,7 +116,7 @@ Public Class Configuration
         Dim dbPassword As String = DBPasswordTxt.Text
 
         Dim dbPort As Integer = -1
-        If IsNumeric(DBServerPortTxt.Text) Then dbPort = CInt(DBServerPortTxt.Text)
+        If IsNumeric(DBServerPortTxt.Text) AndAlso Math.Abs(CDbl(DBServerPortTxt.Text)) <= Integer.MaxValue Then dbPort = CInt(DBServerPortTxt.Text)
         If dbPort < 0 OrElse dbPort > 65535 Then
             ShowAlert("Invalid port number.")
             Exit Sub
@@ -134,12 +134,16 @@ Public Class Configuration
 
     Private Sub SmtpApplyBtn_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SmtpApplyBtn.Click
         Dim smtpServer As String = SmtpServerTxt.Text
-        Dim smtpPort As Integer
+        Dim smtpPort As Integer = -1
         If IsNumeric(SmtpPortTxt.Text) Then
-            smtpPort = CInt(SmtpPortTxt.Text)
+            If Math.Abs(CDbl(SmtpPortTxt.Text)) <= Integer.MaxValue Then smtpPort = CInt(SmtpPortTxt.Text)
         Else
             ' An empty or non-numeric SMTP port falls back to 25.
             smtpPort = 25
+        End If
+        If smtpPort < 1 OrElse smtpPort > 65535 Then
+            ShowAlert("Invalid port number.")
+            Exit Sub
         End If
         Dim smtpUsername As String = SmtpUsernameTxt.Text
         Dim smtpPassword As String = SmtpPasswordTxt.Text

@@ -24,7 +24,8 @@ Public Class ErrorPage
 
         ' The text is HTML-encoded before the literal two-character sequence \n becomes <br>, so
         ' the inserted tags survive and nothing else in the message renders as markup.
-        Dim Msg As String = Server.HtmlEncode(Server.UrlDecode(Request.QueryString.Get("msg")))
+        ' QueryString is already decoded, and a request without msg shows an empty message.
+        Dim Msg As String = Server.HtmlEncode(If(Request.QueryString.Get("msg"), ""))
         Msg = Msg.Replace("\n", "<br>")
         ErrMsgSpan.InnerHtml = Msg
 

@@ -210,9 +210,9 @@ Public Class MyBasePage
             ViewState.Item("SortExpr") = ColumnName & " ASC"
         ElseIf CStr(ViewState.Item("SortExpr")).StartsWith(ColumnName & " ") Then
             If CStr(ViewState.Item("SortExpr")).StartsWith(ColumnName & " ASC") Then
-                ViewState.Item("SortExpr") = CStr(ViewState.Item("SortExpr")).Replace(ColumnName & " ASC", ColumnName & " DESC")
+                ViewState.Item("SortExpr") = ColumnName & " DESC" & Mid(CStr(ViewState.Item("SortExpr")), Len(ColumnName & " ASC") + 1)
             Else
-                ViewState.Item("SortExpr") = CStr(ViewState.Item("SortExpr")).Replace(ColumnName & " DESC", ColumnName & " ASC")
+                ViewState.Item("SortExpr") = ColumnName & " ASC" & Mid(CStr(ViewState.Item("SortExpr")), Len(ColumnName & " DESC") + 1)
             End If
         Else
             ViewState.Item("SortExpr") = CStr(ViewState.Item("SortExpr")).Replace(", " & ColumnName & " ASC", "")
