@@ -19,7 +19,7 @@ pg="Host=127.0.0.1;Username=$DB_LOGIN;Password=$DB_PASSWORD"
 standin="dotnet $root/stubs/SqlServer/bin/Debug/net10.0/SqlServerStandIn.dll"
 if [ "$(psql_ "SELECT 1 FROM pg_database WHERE datname='${DB_NAME,,}'")" != 1 ]; then
   psql_ "CREATE DATABASE ${DB_NAME,,}"
-  $standin --pg "$pg" --database $DB_NAME --script "$root/001_part/src/Database.sql"
+  $standin --pg "$pg" --database $DB_NAME --script "$root/BWReportsSvc/src/Database.sql"
 fi
 
 # The SQL Server stand-in on 127.0.0.1:1433.
@@ -30,7 +30,7 @@ if ! listening 1433; then
 fi
 
 # The service's settings: the stand-in's database and the SMTP server on 127.0.0.1:2525, unless set.
-svcdir=$root/001_part/src/bin/Debug
+svcdir=$root/BWReportsSvc/src/bin/Debug
 python3 - "$svcdir/BWReportsSvc.exe.config" "$DB_NAME" "$DB_LOGIN" "$DB_PASSWORD" <<'PY'
 import sys, xml.etree.ElementTree as ET
 path, name, login, password = sys.argv[1:]
@@ -62,7 +62,7 @@ if ! listening 59123; then
   wait_port 59123
 fi
 # The web front: fastcgi-mono-server4 on 127.0.0.1:9000 behind nginx on 127.0.0.1:8080.
-web=$root/002_DravoVel
+web=$root/DravoVel
 if ! listening 9000; then
   nohup fastcgi-mono-server4 /applications=/:"$web/src/" /socket=tcp:127.0.0.1:9000 > "$run/web.log" 2>&1 &
   echo $! > "$run/web.pid"

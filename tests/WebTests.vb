@@ -52,7 +52,7 @@ Imports System.Text.RegularExpressions
 
     <Test()> Public Sub W1_EmptyDatabaseShowsNoItemsRow()
         DatabaseFullTests.Psql("DROP DATABASE IF EXISTS bwreportsempty WITH (FORCE); CREATE DATABASE bwreportsempty;", "postgres")
-        Dim apply As Process = Process.Start("dotnet", "stubs/SqlServer/bin/Debug/net10.0/SqlServerStandIn.dll --pg ""Host=127.0.0.1;Username=bwreports;Password=Reports-1"" --database BWReportsEmpty --script 001_part/src/Database.sql")
+        Dim apply As Process = Process.Start("dotnet", "stubs/SqlServer/bin/Debug/net10.0/SqlServerStandIn.dll --pg ""Host=127.0.0.1;Username=bwreports;Password=Reports-1"" --database BWReportsEmpty --script BWReportsSvc/src/Database.sql")
         apply.WaitForExit()
         Agent().SaveDatabaseSettings("127.0.0.1", 1433, "BWReportsEmpty", False, "bwreports", Nothing)
         Try
