@@ -53,8 +53,8 @@ Friend Class Functions
 	Public Shared Sub ReportJobs_Save(ByVal job As ReportJob, ByVal CreateNew As Boolean, _
 	 ByVal SkipChangingNextPlannedGenerationDateTime As Boolean)
 
-		Dim DeleteOnDeadLock As Boolean
-		DeleteOnDeadLock = False
+		Dim AlreadyRetriedAfterStatsCleanup As Boolean
+		AlreadyRetriedAfterStatsCleanup = False
 
 		' The pending NextPlannedGenerationDateTime may have changed, so the timer is refreshed
 		' after the lock is released. It is skipped when the save throws.
@@ -195,13 +195,13 @@ Friend Class Functions
 						sqlEx = CType(ex, SqlException)
 						' SQL Server errors 1101 and 1105 report that a filegroup ran out of
 						' space, so old Stats rows are deleted and the whole save is retried.
-						' DeleteOnDeadLock caps this at one retry per call. Any other error is
-						' rethrown after rollback.
+						' AlreadyRetriedAfterStatsCleanup caps this at one retry per call. Any other
+						' error is rethrown after rollback.
 						If sqlEx.Number = 1101 OrElse sqlEx.Number = 1105 Then
-							If DeleteOnDeadLock = False Then
+							If AlreadyRetriedAfterStatsCleanup = False Then
 								If DeleteOldRecordsInStatsTable() Then
 									DeleteAndTryAgain = True
-									DeleteOnDeadLock = True
+									AlreadyRetriedAfterStatsCleanup = True
 								End If
 							End If
 						End If
@@ -380,8 +380,8 @@ Friend Class Functions
 	Public Shared Sub StartReportGeneration(ByVal ReportJobId As Integer, ByVal AssumedGenerationDate As Date, _
 	 ByVal ChangeNextPlannedGenerationDateTime As Boolean, ByVal NextPlannedGenerationDateTime As Date)
 
-		Dim DeleteOnDeadLock As Boolean
-		DeleteOnDeadLock = False
+		Dim AlreadyRetriedAfterStatsCleanup As Boolean
+		AlreadyRetriedAfterStatsCleanup = False
 
 		SyncLock GetType(ReportJobsLocker)
 			Dim DeleteAndTryAgain As Boolean
@@ -531,10 +531,10 @@ Friend Class Functions
 						Dim sqlEx As SqlException
 						sqlEx = CType(ex, SqlException)
 						If sqlEx.Number = 1101 OrElse sqlEx.Number = 1105 Then
-							If DeleteOnDeadLock = False Then
+							If AlreadyRetriedAfterStatsCleanup = False Then
 								If DeleteOldRecordsInStatsTable() Then
 									DeleteAndTryAgain = True
-									DeleteOnDeadLock = True
+									AlreadyRetriedAfterStatsCleanup = True
 								End If
 							End If
 						End If

@@ -204,37 +204,37 @@ Class ReportGeneration
             Dim selectQuotedBytesSent As Boolean = False
             Dim selectQuotedBytesRecvd As Boolean = False
 
-            ' Bit n of WantedData matches sorting case n below, e.g. bit 8 is total minus quoted
-            ' in both directions, so it needs all four of those columns. A column is selected when
-            ' any wanted figure uses it. SortingField must name a figure whose columns are
+            ' Bit n of WantedData matches sorting case n below, e.g. NonQuotaTrafficTotal is
+            ' total minus quoted in both directions, so it needs all four of those columns. A
+            ' column is selected when any wanted figure uses it. SortingField must name a figure whose columns are
             ' selected here, or the ranking query refers to a missing column.
-            If Utils.IsBitSetInLong(report.WantedData, 1) OrElse _
-              Utils.IsBitSetInLong(report.WantedData, 2) OrElse _
-              Utils.IsBitSetInLong(report.WantedData, 7) OrElse _
-              Utils.IsBitSetInLong(report.WantedData, 8) Then
+            If Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.GeneralTrafficOut) OrElse _
+              Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.GeneralTrafficTotal) OrElse _
+              Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.NonQuotaTrafficOut) OrElse _
+              Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.NonQuotaTrafficTotal) Then
               selectTotalBytesSent = True
             End If
-            If Utils.IsBitSetInLong(report.WantedData, 0) OrElse _
-              Utils.IsBitSetInLong(report.WantedData, 2) OrElse _
-              Utils.IsBitSetInLong(report.WantedData, 6) OrElse _
-              Utils.IsBitSetInLong(report.WantedData, 8) OrElse _
-              Utils.IsBitSetInLong(report.WantedData, 10) Then
+            If Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.GeneralTrafficIn) OrElse _
+              Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.GeneralTrafficTotal) OrElse _
+              Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.NonQuotaTrafficIn) OrElse _
+              Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.NonQuotaTrafficTotal) OrElse _
+              Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.NonCacheTrafficIn) Then
               selectTotalBytesRecvd = True
             End If
-            If Utils.IsBitSetInLong(report.WantedData, 9) OrElse _
-              Utils.IsBitSetInLong(report.WantedData, 10) Then
+            If Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.CacheTrafficIn) OrElse _
+              Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.NonCacheTrafficIn) Then
               selectCacheBytesRecvd = True
             End If
-            If Utils.IsBitSetInLong(report.WantedData, 4) OrElse _
-              Utils.IsBitSetInLong(report.WantedData, 5) OrElse _
-              Utils.IsBitSetInLong(report.WantedData, 7) OrElse _
-              Utils.IsBitSetInLong(report.WantedData, 8) Then
+            If Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.QuotaTrafficOut) OrElse _
+              Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.QuotaTrafficTotal) OrElse _
+              Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.NonQuotaTrafficOut) OrElse _
+              Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.NonQuotaTrafficTotal) Then
               selectQuotedBytesSent = True
             End If
-            If Utils.IsBitSetInLong(report.WantedData, 3) OrElse _
-              Utils.IsBitSetInLong(report.WantedData, 5) OrElse _
-              Utils.IsBitSetInLong(report.WantedData, 6) OrElse _
-              Utils.IsBitSetInLong(report.WantedData, 8) Then
+            If Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.QuotaTrafficIn) OrElse _
+              Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.QuotaTrafficTotal) OrElse _
+              Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.NonQuotaTrafficIn) OrElse _
+              Utils.IsBitSetInLong(report.WantedData, WantedDataBitNumbers.NonQuotaTrafficTotal) Then
               selectQuotedBytesRecvd = True
             End If
 
@@ -387,27 +387,27 @@ Class ReportGeneration
               mainCommand.ExecuteNonQuery()
               Dim sortExpr As String
               Select Case report.SortingField
-                Case 0
+                Case SortingFieldEnum.GeneralTrafficIn
                   sortExpr = "SumTotalBytesRecvd"
-                Case 1
+                Case SortingFieldEnum.GeneralTrafficOut
                   sortExpr = "SumTotalBytesSent"
-                Case 2
+                Case SortingFieldEnum.GeneralTrafficTotal
                   sortExpr = "SumTotalBytesRecvd + SumTotalBytesSent"
-                Case 3
+                Case SortingFieldEnum.QuotaTrafficIn
                   sortExpr = "SumQuotedBytesRecvd"
-                Case 4
+                Case SortingFieldEnum.QuotaTrafficOut
                   sortExpr = "SumQuotedBytesSent"
-                Case 5
+                Case SortingFieldEnum.QuotaTrafficTotal
                   sortExpr = "SumQuotedBytesRecvd + SumQuotedBytesSent"
-                Case 6
+                Case SortingFieldEnum.NonQuotaTrafficIn
                   sortExpr = "SumTotalBytesRecvd - SumQuotedBytesRecvd"
-                Case 7
+                Case SortingFieldEnum.NonQuotaTrafficOut
                   sortExpr = "SumTotalBytesSent - SumQuotedBytesSent"
-                Case 8
+                Case SortingFieldEnum.NonQuotaTrafficTotal
                   sortExpr = "SumTotalBytesRecvd + SumTotalBytesSent - SumQuotedBytesRecvd - SumQuotedBytesSent"
-                Case 9
+                Case SortingFieldEnum.CacheTrafficIn
                   sortExpr = "SumCacheBytesRecvd"
-                Case 10
+                Case SortingFieldEnum.NonCacheTrafficIn
                   sortExpr = "SumTotalBytesRecvd - SumCacheBytesRecvd"
                 Case Else
                   Throw New MyException("Unknown sorting column.")
@@ -503,12 +503,11 @@ Class ReportGeneration
             mainCommand.CommandText = String.Format("DROP INDEX {0}.IX_Dummy", reportDataTableName)
             mainCommand.ExecuteNonQuery()
 
-            ' Status 1 marks success and 2 marks failure. ReportPeriodChunkCount stays NULL unless
-            ' graph chunks were built.
+            ' ReportPeriodChunkCount stays NULL unless graph chunks were built.
             mainCommand.CommandText = "UPDATE Reports SET Status=@1, GenerationFinished=@2, " & _
                                       "GenerationErrorMsg=@3, ReportPeriodChunkCount=@4 WHERE ReportId=@5"
             mainCommand.Parameters.Clear()
-            mainCommand.Parameters.Add(New SqlParameter("@1", 1))
+            mainCommand.Parameters.Add(New SqlParameter("@1", CInt(ReportStatus.Succeeded)))
             mainCommand.Parameters.Add(New SqlParameter("@2", DateTime.Now))
             mainCommand.Parameters.Add(New SqlParameter("@3", System.DBNull.Value))
             If reportPeriodChunkCount <> 0 Then
@@ -570,7 +569,7 @@ Class ReportGeneration
                 c.CommandText = "UPDATE Reports SET Status=@1, GenerationFinished=@2, " & _
                                           "GenerationErrorMsg=@3, ReportPeriodChunkCount=@4 WHERE ReportId=@5"
                 c.Parameters.Clear()
-                c.Parameters.Add(New SqlParameter("@1", 2))
+                c.Parameters.Add(New SqlParameter("@1", CInt(ReportStatus.Failed)))
                 c.Parameters.Add(New SqlParameter("@2", DateTime.Now))
                 c.Parameters.Add(New SqlParameter("@3", ex.Message))
                 c.Parameters.Add(New SqlParameter("@4", System.DBNull.Value))

@@ -56,7 +56,7 @@ Public Class ReportPresentation
         Dim graphWidth As Integer
         ' Per-chunk graph columns exist only for non-time groupings with graphs. Every other case
         ' keeps one interval, and all of its rows add into index 0.
-        If rpt.GroupingField < GroupingFieldEnum.HOUR AndAlso rpt.IncludeGraphs Then
+        If rpt.GroupingField < GroupingFieldEnum.Hour AndAlso rpt.IncludeGraphs Then
             graphWidth = rpt.ReportPeriodChunkCount
         Else
             graphWidth = 1
@@ -64,7 +64,7 @@ Public Class ReportPresentation
 
         ' This runs after graphWidth is set; from here on, time groupings behave as if graphs were
         ' never requested.
-        If rpt.GroupingField >= GroupingFieldEnum.HOUR Then rpt.IncludeGraphs = False
+        If rpt.GroupingField >= GroupingFieldEnum.Hour Then rpt.IncludeGraphs = False
 
         Dim days As New ArrayList
         Dim othersDataChunk As SingleItemData = Nothing
@@ -84,7 +84,6 @@ Public Class ReportPresentation
             Dim currentDay As Integer
             Dim isExcList As Boolean
             Dim currentDataChunk As SingleItemData
-            Dim currentImgSrcIndex As Integer
 
             Dim wBytes As TrafficBytes
 
@@ -92,10 +91,10 @@ Public Class ReportPresentation
 
                 currentDay = reader("PeriodChunkIndex")
                 isExcList = False
-                ' The numeric range 1 to 5 is used throughout for groupings that have a row-number
+                ' Client, user and rule groupings (ClientIP to QuotaRule) have a row-number
                 ' column. IsExcludedItemsSum is read only when the query selected it, that is,
                 ' when sorting by a traffic column with a result limit.
-                If 0 < rpt.GroupingField AndAlso rpt.GroupingField < 6 Then
+                If GroupingFieldEnum.None < rpt.GroupingField AndAlso rpt.GroupingField < GroupingFieldEnum.Hour Then
                     If rpt.SortingField >= 0 AndAlso rpt.ResultEntriesLimit <> 0 Then
                         isExcList = Utils.DBToNETType(reader("IsExcludedItemsSum"))
                     End If
@@ -104,7 +103,7 @@ Public Class ReportPresentation
                 currentDataChunk = Nothing
                 If Not isExcList Then
                     Dim itemKey As New MyObjectArray()
-                    If rpt.GroupingField < GroupingFieldEnum.HOUR Then
+                    If rpt.GroupingField < GroupingFieldEnum.Hour Then
                         itemKey.objArray = New Object(GroupedColumns.Length - 1) {}
                         For i As Integer = 0 To GroupedColumns.Length - 1 Step 1
                             itemKey.objArray(i) = Utils.DBToNETType(reader(GroupedColumns(i)))
@@ -130,7 +129,7 @@ Public Class ReportPresentation
                     ' All excluded items share one accumulator, which later becomes the Others
                     ' row.
                     If othersDataChunk Is Nothing Then
-                        Utils.MyAssert(rpt.GroupingField > 0 AndAlso rpt.GroupingField < GroupingFieldEnum.HOUR)
+                        Utils.MyAssert(rpt.GroupingField > GroupingFieldEnum.None AndAlso rpt.GroupingField < GroupingFieldEnum.Hour)
                         othersDataChunk = New SingleItemData(graphWidth)
                     End If
                     currentDataChunk = othersDataChunk
@@ -180,7 +179,7 @@ Public Class ReportPresentation
 
                 ' For non-time groupings, PeriodChunkIndex selects the graph column, so it must
                 ' lie in 0..graphWidth-1.
-                If rpt.GroupingField < GroupingFieldEnum.HOUR Then
+                If rpt.GroupingField < GroupingFieldEnum.Hour Then
                     currentDataChunk.AddBytes(currentDay, wBytes)
                     sumDataChunk.AddBytes(currentDay, wBytes)
                 Else
@@ -195,11 +194,11 @@ Public Class ReportPresentation
             conn.Close()
         End Try
 
-        If rpt.GroupingField >= GroupingFieldEnum.HOUR Then
+        If rpt.GroupingField >= GroupingFieldEnum.Hour Then
             ' We have to be sure that returned values are zeroed if there were no data for
-            ' such period. This is done by making period fit in weeks/days/hours. Since ReportWorker
-            ' returns valid results on GroupingBy.* query, we only need make our grouped results list
-            ' completed.
+            ' such period. This is done by making period fit in weeks/days/hours. Since
+            ' ReportGeneration returns valid results on GroupingBy.* query, we only need make our
+            ' grouped results list completed.
             Utils.MyAssert(rpt.PeriodFrom.Hour = 0 AndAlso rpt.PeriodFrom.Minute = 0 AndAlso rpt.PeriodFrom.Second = 0 AndAlso rpt.PeriodFrom.Millisecond = 0)
             Utils.MyAssert(rpt.PeriodTo.Hour = 0 AndAlso rpt.PeriodTo.Minute = 0 AndAlso rpt.PeriodTo.Second = 0 AndAlso rpt.PeriodTo.Millisecond = 0)
 
@@ -208,7 +207,7 @@ Public Class ReportPresentation
             maxVal = -1
             Dim dttime As DateTime = rpt.PeriodFrom
             Select Case rpt.GroupingField
-                Case GroupingFieldEnum.HOUR
+                Case GroupingFieldEnum.Hour
                     Do While dttime < rpt.PeriodTo
                         ' maxVal ends as the number of chunks minus one. For example, two days
                         ' give 48 hours, so maxVal is 47.
@@ -216,13 +215,13 @@ Public Class ReportPresentation
                         dttime = dttime.AddHours(1)
                     Loop
 
-                Case GroupingFieldEnum.DAY
+                Case GroupingFieldEnum.Day
                     Do While dttime < rpt.PeriodTo
                         maxVal += 1
                         dttime = dttime.AddDays(1)
                     Loop
 
-                Case GroupingFieldEnum.WEEK
+                Case GroupingFieldEnum.Week
                     Do While dttime < rpt.PeriodTo
                         maxVal += 1
 
@@ -237,7 +236,7 @@ Public Class ReportPresentation
                     Loop
 
 
-                Case GroupingFieldEnum.MONTH
+                Case GroupingFieldEnum.Month
                     Do While dttime < rpt.PeriodTo
                         maxVal += 1
 
@@ -247,7 +246,7 @@ Public Class ReportPresentation
                         dttime = New DateTime(dttime.Year, dttime.Month, 1)
                     Loop
 
-                Case GroupingFieldEnum.YEAR
+                Case GroupingFieldEnum.Year
                     Do While dttime < rpt.PeriodTo
                         maxVal += 1
 
@@ -392,14 +391,14 @@ Public Class ReportPresentation
 
 
         ' Conditionally removing template blocks
-        tmpl = RemoveTemplateBlockIf(tmpl, "OverallColumn", rpt.GroupingField <> GroupingFieldEnum.NONE)
+        tmpl = RemoveTemplateBlockIf(tmpl, "OverallColumn", rpt.GroupingField <> GroupingFieldEnum.None)
         ' The No column exists only for item groupings; both NONE and time groupings remove it.
-        tmpl = RemoveTemplateBlockIf(tmpl, "NoColumn", rpt.GroupingField = GroupingFieldEnum.NONE OrElse rpt.GroupingField >= GroupingFieldEnum.HOUR)
+        tmpl = RemoveTemplateBlockIf(tmpl, "NoColumn", rpt.GroupingField = GroupingFieldEnum.None OrElse rpt.GroupingField >= GroupingFieldEnum.Hour)
         tmpl = RemoveTemplateBlockIf(tmpl, "ClientIPColumn", rpt.GroupingField <> GroupingFieldEnum.ClientIP AndAlso rpt.GroupingField <> GroupingFieldEnum.ClientIP_ClientUserName)
         tmpl = RemoveTemplateBlockIf(tmpl, "UserNameColumn", rpt.GroupingField <> GroupingFieldEnum.ClientUserName AndAlso rpt.GroupingField <> GroupingFieldEnum.ClientIP_ClientUserName)
         tmpl = RemoveTemplateBlockIf(tmpl, "ShapingRuleColumn", rpt.GroupingField <> GroupingFieldEnum.ShapingRule)
         tmpl = RemoveTemplateBlockIf(tmpl, "QuotaRuleColumn", rpt.GroupingField <> GroupingFieldEnum.QuotaRule)
-        tmpl = RemoveTemplateBlockIf(tmpl, "TimeIntervalColumn", rpt.GroupingField < GroupingFieldEnum.HOUR)
+        tmpl = RemoveTemplateBlockIf(tmpl, "TimeIntervalColumn", rpt.GroupingField < GroupingFieldEnum.Hour)
 
         tmpl = RemoveTemplateBlockIf(tmpl, "GeneralTrafficInColumn", Not Utils.IsBitSetInLong(rpt.WantedData, WantedDataBitNumbers.GeneralTrafficIn))
         tmpl = RemoveTemplateBlockIf(tmpl, "GeneralTrafficOutColumn", Not Utils.IsBitSetInLong(rpt.WantedData, WantedDataBitNumbers.GeneralTrafficOut))
@@ -451,7 +450,7 @@ Public Class ReportPresentation
             tmplText = ReplaceOrRemove(tmplText, "ShapingRuleColumn", "{SortImg}", sortImgDesc, rpt.SortingField = SortingFieldEnum.ShapingRule)
             tmplText = ReplaceOrRemove(tmplText, "QuotaRuleColumn", "{SortImg}", sortImgDesc, rpt.SortingField = SortingFieldEnum.QuotaRule)
             ' For time groupings, the time column is always marked as the sorted one.
-            tmplText = ReplaceOrRemove(tmplText, "TimeIntervalColumn", "{SortImg}", sortImgDesc, rpt.GroupingField >= GroupingFieldEnum.HOUR)
+            tmplText = ReplaceOrRemove(tmplText, "TimeIntervalColumn", "{SortImg}", sortImgDesc, rpt.GroupingField >= GroupingFieldEnum.Hour)
 
             ' Traffic columns get the other sort marker than key columns.
             tmplText = ReplaceOrRemove(tmplText, "GeneralTrafficInColumn", "{SortImg}", sortImgAsc, rpt.SortingField = SortingFieldEnum.GeneralTrafficIn)
@@ -477,9 +476,10 @@ Public Class ReportPresentation
         If othersDataChunk IsNot Nothing Then
             tmplText = GetTemplateBlock(tmpl, "DataTableOthersRow")
             If tmplText IsNot Nothing Then
-                ' The extra column is the row-number column, present only for groupings 1 to 5.
+                ' The extra column is the row-number column, present only for groupings ClientIP to
+                ' QuotaRule.
                 Dim ocColSpan As Integer = GroupedColumns.Length
-                If rpt.GroupingField > 0 AndAlso rpt.GroupingField < 6 Then
+                If rpt.GroupingField > GroupingFieldEnum.None AndAlso rpt.GroupingField < GroupingFieldEnum.Hour Then
                     ocColSpan += 1
                 End If
                 tmplText = tmplText.Replace("{OthersColumnColSpan}", ocColSpan)
@@ -499,7 +499,7 @@ Public Class ReportPresentation
         Dim totalsColSpan As Integer = GroupedColumns.Length
         ' NONE and time groupings have no grouped columns but still show one label column.
         If totalsColSpan = 0 Then totalsColSpan = 1
-        If rpt.GroupingField > 0 AndAlso rpt.GroupingField < 6 Then totalsColSpan += 1
+        If rpt.GroupingField > GroupingFieldEnum.None AndAlso rpt.GroupingField < GroupingFieldEnum.Hour Then totalsColSpan += 1
 
         ' Now finally adding the total row
         tmplText = GetTemplateBlock(tmpl, "DataTableTotalRow")
@@ -643,7 +643,7 @@ Public Class ReportPresentation
 
             ' With no grouping, every row falls under one empty key. The Total row already shows
             ' those values, so no item rows are written.
-            If rpt.GroupingField <> GroupingFieldEnum.NONE Then
+            If rpt.GroupingField <> GroupingFieldEnum.None Then
                 Dim kvp As DictionaryEntry
                 Dim itemKey As MyObjectArray
                 Dim currentDataChunk As SingleItemData
@@ -661,7 +661,7 @@ Public Class ReportPresentation
                     End If
 
                     ' Inserting row "No." number
-                    If 0 < rpt.GroupingField AndAlso rpt.GroupingField < 6 Then
+                    If GroupingFieldEnum.None < rpt.GroupingField AndAlso rpt.GroupingField < GroupingFieldEnum.Hour Then
                         currentTmpl = currentTmpl.Replace("{No}", itemRowNum)
                     End If
                     itemRowNum += 1
@@ -672,7 +672,7 @@ Public Class ReportPresentation
                     currentTmpl = ReplaceOrRemove(currentTmpl, "UserNameColumn", "{TDClass}", "sort", rpt.SortingField = SortingFieldEnum.ClientUserName)
                     currentTmpl = ReplaceOrRemove(currentTmpl, "ShapingRuleColumn", "{TDClass}", "sort", rpt.SortingField = SortingFieldEnum.ShapingRule)
                     currentTmpl = ReplaceOrRemove(currentTmpl, "QuotaRuleColumn", "{TDClass}", "sort", rpt.SortingField = SortingFieldEnum.QuotaRule)
-                    currentTmpl = ReplaceOrRemove(currentTmpl, "TimeIntervalColumn", "{TDClass}", "sort", rpt.GroupingField >= GroupingFieldEnum.HOUR)
+                    currentTmpl = ReplaceOrRemove(currentTmpl, "TimeIntervalColumn", "{TDClass}", "sort", rpt.GroupingField >= GroupingFieldEnum.Hour)
 
                     currentTmpl = ReplaceOrRemove(currentTmpl, "GeneralTrafficInColumn", "{TDClass}", "sort", rpt.SortingField = SortingFieldEnum.GeneralTrafficIn)
                     currentTmpl = ReplaceOrRemove(currentTmpl, "GeneralTrafficOutColumn", "{TDClass}", "sort", rpt.SortingField = SortingFieldEnum.GeneralTrafficOut)
@@ -688,7 +688,7 @@ Public Class ReportPresentation
 
                     ' Inserting grouped columns into row
                     Select Case rpt.GroupingField
-                        Case GroupingFieldEnum.NONE
+                        Case GroupingFieldEnum.None
                             'nothing to do
                         Case GroupingFieldEnum.ClientIP, GroupingFieldEnum.ClientUserName, _
                              GroupingFieldEnum.ClientIP_ClientUserName, _
@@ -710,13 +710,13 @@ Public Class ReportPresentation
                                 currentTmpl = currentTmpl.Replace("{" & GroupedColumns(colIdx) & "}", System.Web.HttpUtility.HtmlEncode(tmpStr))
                             Next
 
-                        Case GroupingFieldEnum.HOUR
+                        Case GroupingFieldEnum.Hour
                             currentTmpl = currentTmpl.Replace("{TimeInterval}", rpt.PeriodFrom.AddHours(CInt(itemKey.objArray(0))).ToString("g"))
 
-                        Case GroupingFieldEnum.DAY
+                        Case GroupingFieldEnum.Day
                             currentTmpl = currentTmpl.Replace("{TimeInterval}", rpt.PeriodFrom.AddDays(CInt(itemKey.objArray(0))).ToString("d"))
 
-                        Case GroupingFieldEnum.WEEK
+                        Case GroupingFieldEnum.Week
                             ' The week start is PeriodFrom plus 7 days per index, moved back to
                             ' the first day of the week but never before PeriodFrom. The end is
                             ' found the same way and clipped to PeriodTo. For example, with
@@ -739,10 +739,10 @@ Public Class ReportPresentation
                             ' The end is exclusive, so the label shows the day before it.
                             currentTmpl = currentTmpl.Replace("{TimeInterval}", wdt.ToString("d") & " - " & ntdt.AddDays(-1).ToString("d"))
 
-                        Case GroupingFieldEnum.MONTH
+                        Case GroupingFieldEnum.Month
                             currentTmpl = currentTmpl.Replace("{TimeInterval}", rpt.PeriodFrom.AddMonths(CInt(itemKey.objArray(0))).ToString("y"))
 
-                        Case GroupingFieldEnum.YEAR
+                        Case GroupingFieldEnum.Year
                             currentTmpl = currentTmpl.Replace("{TimeInterval}", rpt.PeriodFrom.AddYears(CInt(itemKey.objArray(0))).ToString("yyyy"))
 
                         Case GroupingFieldEnum.DaytimeHour
@@ -1212,30 +1212,30 @@ Public Class ReportPresentation
         Dim queryStr As String
 
         ' Determining whether or not we have to order output by sorting column
-        If 0 < rpt.GroupingField AndAlso rpt.GroupingField < GroupingFieldEnum.HOUR Then
+        If GroupingFieldEnum.None < rpt.GroupingField AndAlso rpt.GroupingField < GroupingFieldEnum.Hour Then
             Utils.MyAssert(rpt.SortingField <> Integer.MinValue)
 
             If rpt.SortingField < 0 Then
                 queryStr = String.Format("SELECT * FROM {0} ORDER BY ", tableName)
 
                 ' A negative SortingField means sorting by a key column rather than a traffic
-                ' column. Only the values -1, -2, -4 and -5 are accepted.
-                Select Case -rpt.SortingField
-                    Case 1
+                ' column. Only ClientIP, ClientUserName, ShapingRule and QuotaRule are accepted.
+                Select Case rpt.SortingField
+                    Case SortingFieldEnum.ClientIP
                         ' The mask reads the signed 32-bit value as unsigned, so negative stored
                         ' values sort after positive ones instead of before them.
                         queryStr &= "CAST(ClientIP AS bigint) & 0x00000000FFFFFFFF"
                         If rpt.GroupingField = GroupingFieldEnum.ClientIP_ClientUserName Then
                             queryStr &= ", ClientUserName"
                         End If
-                    Case 2
+                    Case SortingFieldEnum.ClientUserName
                         queryStr &= "ClientUserName"
                         If rpt.GroupingField = GroupingFieldEnum.ClientIP_ClientUserName Then
                             queryStr &= ", CAST(ClientIP AS bigint) & 0x00000000FFFFFFFF"
                         End If
-                    Case 4
+                    Case SortingFieldEnum.ShapingRule
                         queryStr &= "ShapingRule"
-                    Case 5
+                    Case SortingFieldEnum.QuotaRule
                         queryStr &= "QuotaRule"
                     Case Else
                         Throw New MyException("Unknow sorting column.")
@@ -1246,27 +1246,27 @@ Public Class ReportPresentation
             Else
                 Dim sortingVariableName As String
                 Select Case rpt.SortingField
-                    Case 0
+                    Case SortingFieldEnum.GeneralTrafficIn
                         sortingVariableName = "SumTotalBytesRecvd"
-                    Case 1
+                    Case SortingFieldEnum.GeneralTrafficOut
                         sortingVariableName = "SumTotalBytesSent"
-                    Case 2
+                    Case SortingFieldEnum.GeneralTrafficTotal
                         sortingVariableName = "SumTotalBytesRecvd + SumTotalBytesSent"
-                    Case 3
+                    Case SortingFieldEnum.QuotaTrafficIn
                         sortingVariableName = "SumQuotedBytesRecvd"
-                    Case 4
+                    Case SortingFieldEnum.QuotaTrafficOut
                         sortingVariableName = "SumQuotedBytesSent"
-                    Case 5
+                    Case SortingFieldEnum.QuotaTrafficTotal
                         sortingVariableName = "SumQuotedBytesRecvd + SumQuotedBytesSent"
-                    Case 6
+                    Case SortingFieldEnum.NonQuotaTrafficIn
                         sortingVariableName = "SumTotalBytesRecvd - SumQuotedBytesRecvd"
-                    Case 7
+                    Case SortingFieldEnum.NonQuotaTrafficOut
                         sortingVariableName = "SumTotalBytesSent - SumQuotedBytesSent"
-                    Case 8
+                    Case SortingFieldEnum.NonQuotaTrafficTotal
                         sortingVariableName = "SumTotalBytesRecvd + SumTotalBytesSent - SumQuotedBytesRecvd - SumQuotedBytesSent"
-                    Case 9
+                    Case SortingFieldEnum.CacheTrafficIn
                         sortingVariableName = "SumCacheBytesRecvd"
-                    Case 10
+                    Case SortingFieldEnum.NonCacheTrafficIn
                         sortingVariableName = "SumTotalBytesRecvd - SumCacheBytesRecvd"
                     Case Else
                         Throw New MyException("Unknown sorting column.")

@@ -48,7 +48,7 @@ Public Class ReportJobProperties
             IncludedDataCBL.Items.Add(New ListItem("Cache traffic IN", 9))
             IncludedDataCBL.Items.Add(New ListItem("Non-cache traffic IN", 10))
 
-            GroupByDDL.Items.Add(New ListItem("Client IP", CInt(GroupingFieldEnum.ClientIp)))
+            GroupByDDL.Items.Add(New ListItem("Client IP", CInt(GroupingFieldEnum.ClientIP)))
             GroupByDDL.Items.Add(New ListItem("User name", CInt(GroupingFieldEnum.ClientUserName)))
             GroupByDDL.Items.Add(New ListItem("Client IP and user name", CInt(GroupingFieldEnum.ClientIP_ClientUserName)))
             GroupByDDL.Items.Add(New ListItem("Shaping rule", CInt(GroupingFieldEnum.ShapingRule)))
@@ -287,7 +287,7 @@ Public Class ReportJobProperties
             ' values 0 to 10. The combined grouping gives two sort entries, one for each of its
             ' parts.
             If CInt(GroupByDDL.SelectedValue) = GroupingFieldEnum.ClientIP_ClientUserName Then
-                SortResultsByDDL.Items.Add(New ListItem(GroupByDDL.Items.FindByValue(CInt(GroupingFieldEnum.ClientIp).ToString).Text, CInt(-GroupingFieldEnum.ClientIp).ToString))
+                SortResultsByDDL.Items.Add(New ListItem(GroupByDDL.Items.FindByValue(CInt(GroupingFieldEnum.ClientIP).ToString).Text, CInt(-GroupingFieldEnum.ClientIP).ToString))
                 SortResultsByDDL.Items.Add(New ListItem(GroupByDDL.Items.FindByValue(CInt(GroupingFieldEnum.ClientUserName).ToString).Text, CInt(-GroupingFieldEnum.ClientUserName).ToString))
             Else
                 SortResultsByDDL.Items.Add(New ListItem(GroupByDDL.SelectedItem.Text, CInt(-CInt(GroupByDDL.SelectedValue)).ToString))
