@@ -346,11 +346,11 @@ Public Class DefaultPage
                 Dim statusCell As TableCell = DirectCast(e.Item.FindControl("StatusCell"), TableCell)
                 ' Statuses other than Running, Succeeded and Failed get no status icon.
                 Select Case CType(lastReportStatusLabel.Text, Integer)
-                    Case CType(ReportStatus.Running, Integer)
+                    Case ReportStatus.Running
                         statusCell.Style("background-image") = "url(img/status-running.gif)"
-                    Case CType(ReportStatus.Succeeded, Integer)
+                    Case ReportStatus.Succeeded
                         statusCell.Style("background-image") = "url(img/status-succeeded.gif)"
-                    Case CType(ReportStatus.Failed, Integer)
+                    Case ReportStatus.Failed
                         statusCell.Style("background-image") = "url(img/status-failed.gif)"
                 End Select
             End If
@@ -548,9 +548,9 @@ Public Class DefaultPage
                 ' expanded state being the same as when the user clicked.
                 BindList(False)
                 ' Get the job from the list again
-                Dim oldJobListItem As DataListItem = ReportJobsDataList.Items(jobIndex)
-                Dim oldReportJobReportsDataList As DataList = DirectCast(oldJobListItem.FindControl("ReportsDatalist"), DataList)
-                Dim curListItem As DataListItem = oldReportJobReportsDataList.Items(e.Item.ItemIndex)
+                Dim reboundJobListItem As DataListItem = ReportJobsDataList.Items(jobIndex)
+                Dim reboundReportJobReportsDataList As DataList = DirectCast(reboundJobListItem.FindControl("ReportsDatalist"), DataList)
+                Dim curListItem As DataListItem = reboundReportJobReportsDataList.Items(e.Item.ItemIndex)
                 Dim recipientsPromptDiv2 As HtmlGenericControl = DirectCast(curListItem.FindControl("RecipientsPromptDiv2"), HtmlGenericControl)
                 recipientsPromptDiv2.Visible = True
                 recipientsPromptDiv2.Style("z-index") = GetNextZIndex()
@@ -576,7 +576,7 @@ Public Class DefaultPage
     ''' This runs after the command handlers, so a prompt made visible by an email command is found
     ''' here and Enter in its textbox triggers that prompt's confirm button.
     ''' </summary>
-    Private Sub Page_PreRender1(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.PreRender
+    Private Sub Page_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.PreRender
         For Each listItem As DataListItem In ReportJobsDataList.Items
             If listItem.ItemType = ListItemType.Item OrElse listItem.ItemType = ListItemType.AlternatingItem Then
                 Dim RecipientsPromptDiv As HtmlGenericControl = DirectCast(listItem.FindControl("RecipientsPromptDiv"), HtmlGenericControl)

@@ -50,10 +50,10 @@ Public Class MyBasePage
                             "</tr>" & _
                             "</table>"
 
-                Dim MyVersion As String = Nothing
+                Dim LatestVersion As String = Nothing
 
                 Try
-                    MyVersion = RemotingClient.GetReportingServiceAgent().GetPropValue("LatestBWReportsAppsVersion")
+                    LatestVersion = RemotingClient.GetReportingServiceAgent().GetPropValue("LatestBWReportsAppsVersion")
                 Catch ex As Exception
                     ' A failed version lookup is rethrown except on ErrorPage, so the error page
                     ' can still render when the lookup itself is what failed.
@@ -62,15 +62,15 @@ Public Class MyBasePage
                     End If
                 End Try
 
-                If MyVersion IsNot Nothing Then
-                    Dim versions() As String, EnvVer() As String
-                    versions = AppVersion.Split(".")
-                    EnvVer = MyVersion.Split(".")
+                If LatestVersion IsNot Nothing Then
+                    Dim AppVersionParts() As String, LatestVersionParts() As String
+                    AppVersionParts = AppVersion.Split(".")
+                    LatestVersionParts = LatestVersion.Split(".")
                     ' Major parts are compared first, then minor parts, as integers. With app
                     ' version 1.2, 1.10 shows the notice (10 > 2) and so does 2.0, while 1.1 does
                     ' not. The value needs at least two numeric parts.
-                    If CInt(EnvVer(0)) > CInt(versions(0)) OrElse CInt(EnvVer(0)) = CInt(versions(0)) AndAlso CInt(EnvVer(1)) > CInt(versions(1)) Then
-                        TopBlock += "<p style='background-color:#efd3a8;border:1px #DDDDDD solid;padding:4px'>New version of reporting service and web application is available: " & MyVersion & _
+                    If CInt(LatestVersionParts(0)) > CInt(AppVersionParts(0)) OrElse CInt(LatestVersionParts(0)) = CInt(AppVersionParts(0)) AndAlso CInt(LatestVersionParts(1)) > CInt(AppVersionParts(1)) Then
+                        TopBlock += "<p style='background-color:#efd3a8;border:1px #DDDDDD solid;padding:4px'>New version of reporting service and web application is available: " & LatestVersion & _
                         ". New installation modules can be found in BWStats folder on ISA Server/Forefront TMG computer where you installed Bandwidth Splitter.</p>"
                     End If
                 End If
@@ -285,8 +285,8 @@ End Class
         Dim targetDir As String = Context.Parameters(targetDirParam)
         Dim targetSite As String = Context.Parameters(targetSiteParam)
 
-        Dim ProgPrgs As String = Context.Parameters("ProgramMenuFolder")
-        Dim DeskTop As String = Context.Parameters("DesktopFolder")
+        Dim ProgramMenuFolder As String = Context.Parameters("ProgramMenuFolder")
+        Dim DesktopFolder As String = Context.Parameters("DesktopFolder")
 
         ' The site is saved before validation. Uninstall reads the site from this saved state, not
         ' from its own parameters.
@@ -359,25 +359,25 @@ End Class
         End If
         ' 5 combines anonymous (1) and Integrated Windows (4) authentication. It is set on every
         ' IIS version.
-        appRoot.Properties("AuthFlags").Value = CType(5, Integer)
+        appRoot.Properties("AuthFlags").Value = 5
         appRoot.CommitChanges()
 
         Dim WebAppURL As String = GetWebAppURL(targetSite, targetVDir)
 
-        If Not Directory.Exists(Path.Combine(ProgPrgs, "Bandwidth Splitter")) Then
-            Directory.CreateDirectory(Path.Combine(ProgPrgs, "Bandwidth Splitter"))
+        If Not Directory.Exists(Path.Combine(ProgramMenuFolder, "Bandwidth Splitter")) Then
+            Directory.CreateDirectory(Path.Combine(ProgramMenuFolder, "Bandwidth Splitter"))
         End If
 
         ' Existing shortcut files are overwritten.
-        Dim IRC As New StreamWriter(Path.Combine(ProgPrgs, "Bandwidth Splitter\Report Jobs and Generated Reports.url"), False)
-        IRC.WriteLine("[InternetShortcut]")
-        IRC.WriteLine("URL=" & WebAppURL)
-        IRC.Close()
+        Dim ShortcutFile As New StreamWriter(Path.Combine(ProgramMenuFolder, "Bandwidth Splitter\Report Jobs and Generated Reports.url"), False)
+        ShortcutFile.WriteLine("[InternetShortcut]")
+        ShortcutFile.WriteLine("URL=" & WebAppURL)
+        ShortcutFile.Close()
 
-        IRC = New StreamWriter(Path.Combine(DeskTop, "Report Jobs and Generated Reports.url"), False)
-        IRC.WriteLine("[InternetShortcut]")
-        IRC.WriteLine("URL=" & WebAppURL)
-        IRC.Close()
+        ShortcutFile = New StreamWriter(Path.Combine(DesktopFolder, "Report Jobs and Generated Reports.url"), False)
+        ShortcutFile.WriteLine("[InternetShortcut]")
+        ShortcutFile.WriteLine("URL=" & WebAppURL)
+        ShortcutFile.Close()
 
     End Sub
 
@@ -387,8 +387,8 @@ End Class
         Dim targetDir As String = Context.Parameters("targetdir")
         Dim targetSite As String = Context.Parameters("targetsite")
 
-        Dim ProgPrgs As String = Context.Parameters("ProgramMenuFolder")
-        Dim DeskTop As String = Context.Parameters("DesktopFolder")
+        Dim ProgramMenuFolder As String = Context.Parameters("ProgramMenuFolder")
+        Dim DesktopFolder As String = Context.Parameters("DesktopFolder")
 
         targetSite = CType(savedState.Item("targetSite"), String)
         targetVDir = targetVDir.Trim("/\".ToCharArray()).Replace("\"c, "/"c)
@@ -404,11 +404,11 @@ End Class
         End If
 
         Try
-            File.Delete(Path.Combine(DeskTop, "Report Jobs and Generated Reports.url"))
-            File.Delete(Path.Combine(ProgPrgs, "Bandwidth Splitter\Report Jobs and Generated Reports.url"))
+            File.Delete(Path.Combine(DesktopFolder, "Report Jobs and Generated Reports.url"))
+            File.Delete(Path.Combine(ProgramMenuFolder, "Bandwidth Splitter\Report Jobs and Generated Reports.url"))
             ' The menu folder is removed only when it is empty.
-            If Directory.GetFileSystemEntries(Path.Combine(ProgPrgs, "Bandwidth Splitter")).Length = 0 Then
-                Directory.Delete(Path.Combine(ProgPrgs, "Bandwidth Splitter"))
+            If Directory.GetFileSystemEntries(Path.Combine(ProgramMenuFolder, "Bandwidth Splitter")).Length = 0 Then
+                Directory.Delete(Path.Combine(ProgramMenuFolder, "Bandwidth Splitter"))
             End If
         Catch ex As Exception
         End Try

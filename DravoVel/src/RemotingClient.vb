@@ -20,6 +20,6 @@ Class RemotingClient
     Public Shared Function GetReportingServiceAgent() As RemotingShared.ReportingServiceAgent
         ' GetObject only builds a proxy; an unreachable service fails on the first method call,
         ' not here.
-        Return SYstem.Activator.GetObject(GetType(RemotingShared.ReportingServiceAgent), "tcp://localhost:59123/BWReportingService")
+        Return System.Activator.GetObject(GetType(RemotingShared.ReportingServiceAgent), "tcp://localhost:59123/BWReportingService")
     End Function
 End Class

@@ -36,17 +36,17 @@ Public Class ReportJobProperties
             DynamicPeriodLengthUnitDDL.Items.Add(New ListItem("week(s)", CInt(TimeUnitEnum.Week)))
             DynamicPeriodLengthUnitDDL.Items.Add(New ListItem("month(s)", CInt(TimeUnitEnum.Month)))
 
-            IncludedDataCBL.Items.Add(New ListItem("General traffic IN", 0))
-            IncludedDataCBL.Items.Add(New ListItem("General traffic OUT", 1))
-            IncludedDataCBL.Items.Add(New ListItem("General traffic TOTAL", 2))
-            IncludedDataCBL.Items.Add(New ListItem("Quota traffic IN", 3))
-            IncludedDataCBL.Items.Add(New ListItem("Quota traffic OUT", 4))
-            IncludedDataCBL.Items.Add(New ListItem("Quota traffic TOTAL", 5))
-            IncludedDataCBL.Items.Add(New ListItem("Non-quota traffic IN", 6))
-            IncludedDataCBL.Items.Add(New ListItem("Non-quota traffic OUT", 7))
-            IncludedDataCBL.Items.Add(New ListItem("Non-quota traffic TOTAL", 8))
-            IncludedDataCBL.Items.Add(New ListItem("Cache traffic IN", 9))
-            IncludedDataCBL.Items.Add(New ListItem("Non-cache traffic IN", 10))
+            IncludedDataCBL.Items.Add(New ListItem("General traffic IN", CInt(WantedDataBitNumbers.GeneralTrafficIn)))
+            IncludedDataCBL.Items.Add(New ListItem("General traffic OUT", CInt(WantedDataBitNumbers.GeneralTrafficOut)))
+            IncludedDataCBL.Items.Add(New ListItem("General traffic TOTAL", CInt(WantedDataBitNumbers.GeneralTrafficTotal)))
+            IncludedDataCBL.Items.Add(New ListItem("Quota traffic IN", CInt(WantedDataBitNumbers.QuotaTrafficIn)))
+            IncludedDataCBL.Items.Add(New ListItem("Quota traffic OUT", CInt(WantedDataBitNumbers.QuotaTrafficOut)))
+            IncludedDataCBL.Items.Add(New ListItem("Quota traffic TOTAL", CInt(WantedDataBitNumbers.QuotaTrafficTotal)))
+            IncludedDataCBL.Items.Add(New ListItem("Non-quota traffic IN", CInt(WantedDataBitNumbers.NonQuotaTrafficIn)))
+            IncludedDataCBL.Items.Add(New ListItem("Non-quota traffic OUT", CInt(WantedDataBitNumbers.NonQuotaTrafficOut)))
+            IncludedDataCBL.Items.Add(New ListItem("Non-quota traffic TOTAL", CInt(WantedDataBitNumbers.NonQuotaTrafficTotal)))
+            IncludedDataCBL.Items.Add(New ListItem("Cache traffic IN", CInt(WantedDataBitNumbers.CacheTrafficIn)))
+            IncludedDataCBL.Items.Add(New ListItem("Non-cache traffic IN", CInt(WantedDataBitNumbers.NonCacheTrafficIn)))
 
             GroupByDDL.Items.Add(New ListItem("Client IP", CInt(GroupingFieldEnum.ClientIP)))
             GroupByDDL.Items.Add(New ListItem("User name", CInt(GroupingFieldEnum.ClientUserName)))
@@ -122,8 +122,8 @@ Public Class ReportJobProperties
                         ' above, or FindByValue finds no item. This loop must run before
                         ' GroupingRB_CheckedChanged, which builds the sort list from the checked
                         ' measures.
-                        For i As Integer = 0 To CType(WantedDataBitNumbers.LastItem, Int32)
-                            IncludedDataCBL.Items.FindByValue(CType(i, Int32).ToString).Selected = _
+                        For i As Integer = 0 To WantedDataBitNumbers.LastItem
+                            IncludedDataCBL.Items.FindByValue(i.ToString).Selected = _
                                 Utils.IsBitSetInLong(ReportJob.WantedData, i)
                         Next
 
@@ -196,7 +196,7 @@ Public Class ReportJobProperties
         End If
     End Sub
 
-    Private Sub Page_PreRender1(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.PreRender
+    Private Sub Page_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.PreRender
         ' Validation runs on every render, including the first request and postbacks from controls
         ' that don't validate. This way invalid fields are marked at once.
         Page.Validate()
@@ -254,16 +254,16 @@ Public Class ReportJobProperties
     End Sub
 
     Private Sub UpdateIncludeGraphsCB()
-        ' Grouping values of 6 and above turn off graphs. This depends on the numeric order of
+        ' Grouping values of Hour and above turn off graphs. This depends on the numeric order of
         ' GroupingFieldEnum.
-        IncludeGraphsCB.Enabled = Not (GroupByRB.Checked AndAlso CInt(GroupByDDL.SelectedValue) >= 6)
+        IncludeGraphsCB.Enabled = Not (GroupByRB.Checked AndAlso CInt(GroupByDDL.SelectedValue) >= GroupingFieldEnum.Hour)
     End Sub
 
     Private Sub UpdateMaxResultsControls()
-        ' A result limit is offered only when grouping by a value below 6 and sorting by a
+        ' A result limit is offered only when grouping by a value below Hour and sorting by a
         ' measure. Sort values below 0 are grouping fields.
         LimitNumberOfResultsCB.Enabled = Not (GroupByRB.Checked = False OrElse _
-            CInt(GroupByDDL.SelectedValue) >= 6 OrElse _
+            CInt(GroupByDDL.SelectedValue) >= GroupingFieldEnum.Hour OrElse _
             SortResultsByDDL.Enabled = False OrElse _
             CInt(SortResultsByDDL.SelectedValue) < 0)
         MaximumResultsTxt.Enabled = LimitNumberOfResultsCB.Enabled AndAlso LimitNumberOfResultsCB.Checked
@@ -272,8 +272,8 @@ Public Class ReportJobProperties
     End Sub
 
     Private Sub UpdateSortControls()
-        ' Sorting is available only when a grouping is selected and its value is below 6.
-        Dim SortDisabled As Boolean = Not (Not NoGroupingRB.Checked AndAlso CInt(GroupByDDL.SelectedValue) < 6)
+        ' Sorting is available only when a grouping is selected and its value is below Hour.
+        Dim SortDisabled As Boolean = Not (Not NoGroupingRB.Checked AndAlso CInt(GroupByDDL.SelectedValue) < GroupingFieldEnum.Hour)
         SortResultsByLabel.Enabled = Not SortDisabled
         SortResultsByDDL.Enabled = Not SortDisabled
         If SortResultsByDDL.Enabled Then
@@ -290,7 +290,7 @@ Public Class ReportJobProperties
                 SortResultsByDDL.Items.Add(New ListItem(GroupByDDL.Items.FindByValue(CInt(GroupingFieldEnum.ClientIP).ToString).Text, CInt(-GroupingFieldEnum.ClientIP).ToString))
                 SortResultsByDDL.Items.Add(New ListItem(GroupByDDL.Items.FindByValue(CInt(GroupingFieldEnum.ClientUserName).ToString).Text, CInt(-GroupingFieldEnum.ClientUserName).ToString))
             Else
-                SortResultsByDDL.Items.Add(New ListItem(GroupByDDL.SelectedItem.Text, CInt(-CInt(GroupByDDL.SelectedValue)).ToString))
+                SortResultsByDDL.Items.Add(New ListItem(GroupByDDL.SelectedItem.Text, (-CInt(GroupByDDL.SelectedValue)).ToString))
             End If
             ' If the previous choice is no longer in the list (its measure was unchecked), the
             ' setter throws. The exception is ignored, which leaves the default selection.
@@ -382,9 +382,9 @@ Public Class ReportJobProperties
     End Sub
 
     Private Sub ResultEntriesLimitCheckerCV_ServerValidate(ByVal source As Object, ByVal args As System.Web.UI.WebControls.ServerValidateEventArgs) Handles ResultEntriesLimitCheckerCV.ServerValidate
-        ' Values 6 to 10 must be Hour through Year, or the Select below throws. The count is
-        ' capped at 1000 entries.
-        If CInt(GroupByDDL.SelectedValue) >= 6 AndAlso CInt(GroupByDDL.SelectedValue) <= 10 Then
+        ' Only Hour through Year reach the Select below, which throws for any other value. The
+        ' count is capped at 1000 entries.
+        If CInt(GroupByDDL.SelectedValue) >= GroupingFieldEnum.Hour AndAlso CInt(GroupByDDL.SelectedValue) <= GroupingFieldEnum.Year Then
             'time grouping is enabled; estimate resulting entries count
             Dim PeriodDaysCount As Integer = 0
             ' PeriodDaysCount stays 0 when the input can't be parsed, and 0 always passes. The
@@ -494,9 +494,9 @@ Public Class ReportJobProperties
 
         'save
         Dim ReportJob As New ReportJob
-        Dim NoNeedToGetPriority As Boolean = False  'will be set to True if the Next Run Date and Time and 
-                                                    'Period Length/Unit hasn't changed. In this case the task
-                                                    'priority will be taken from DB (i.e. old man's priority will be used)
+        Dim SkipChangingNextPlannedGenerationDateTime As Boolean = False  'will be set to True if the Next Run Date and Time and
+                                                                          'Period Length/Unit hasn't changed. In this case the stored
+                                                                          'next run date and time is kept
 
         ReportJob.Name = ReportJobNameTxt.Text
 
@@ -515,8 +515,8 @@ Public Class ReportJobProperties
         'with something more straightforward... also you can enjoy the idea of dropping
         'dropdowns (with values from an enumerator) and using a "for" loop instead
         ReportJob.WantedData = 0
-        For i As Integer = 0 To CType(WantedDataBitNumbers.LastItem, Int32)
-            If IncludedDataCBL.Items.FindByValue(CType(i, Int32).ToString).Selected Then
+        For i As Integer = 0 To WantedDataBitNumbers.LastItem
+            If IncludedDataCBL.Items.FindByValue(i.ToString).Selected Then
                 Utils.SetBitInLong(ReportJob.WantedData, i)
             End If
         Next
@@ -557,12 +557,12 @@ Public Class ReportJobProperties
                 ReportJob.AutoGeneratePeriodDuration = 0
             End If
             ' This must stay in step with the skip condition in NextRunDateCV. When the schedule
-            ' is unchanged, the service keeps the stored priority.
+            ' is unchanged, the service keeps the stored next run.
             If Not (ViewState("EditId") Is Nothing) AndAlso Date.Compare(CType(ViewState("NextPlannedGenerationDateTime"), Date), DT) = 0 _
                 AndAlso Not (CInt(ViewState("AutoGeneratePeriodDuration")) = 0) = EnableAutoGeneratePeriodCB.Checked Then
                 If Not EnableAutoGeneratePeriodCB.Checked OrElse (CInt(ViewState("AutoGeneratePeriodDuration")) = CInt(AutoGeneratePeriodLengthTxt.Text) AndAlso _
                     CInt(ViewState("AutoGeneratePeriodTimeUnit")) = CInt(AutoGeneratePeriodLengthUnitDDL.SelectedValue)) Then
-                    NoNeedToGetPriority = True
+                    SkipChangingNextPlannedGenerationDateTime = True
                 End If
             End If
         End If
@@ -579,7 +579,7 @@ Public Class ReportJobProperties
         If Not (ViewState("EditId") Is Nothing) Then ReportJob.Id = CType(ViewState("EditId"), Int32)
 
         'save
-        RemotingClient.GetReportingServiceAgent().ReportJobs_Save(ReportJob, (ViewState("EditId") Is Nothing), NoNeedToGetPriority)
+        RemotingClient.GetReportingServiceAgent().ReportJobs_Save(ReportJob, (ViewState("EditId") Is Nothing), SkipChangingNextPlannedGenerationDateTime)
 
         Response.Redirect("Default.aspx")
     End Sub

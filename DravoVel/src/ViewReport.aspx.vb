@@ -49,13 +49,13 @@ Public Class ViewReport
                         Dim j As Integer = i + "{Img".Length
                         Dim k As Integer = ReportHtml.IndexOf("}", j)
                         If k <> -1 Then
-                            Dim k_s As String = ReportHtml.Substring(j, k - j)
-                            If IsNumeric(k_s) Then
-                                Dim k_i As Integer = CInt(k_s)
+                            Dim sImgId As String = ReportHtml.Substring(j, k - j)
+                            If IsNumeric(sImgId) Then
+                                Dim imgId As Integer = CInt(sImgId)
                                 ' Copies the text before the marker; the marker itself is
                                 ' replaced, not copied.
                                 ReportHtmlAnalyser.Append(ReportHtml, pos, i - pos)
-                                ReportHtmlAnalyser.Append("ViewReport.aspx?ReportId=" & ReportId & "&ImageId=" & k_i)
+                                ReportHtmlAnalyser.Append("ViewReport.aspx?ReportId=" & ReportId & "&ImageId=" & imgId)
                                 pos = k + "}".Length
                             Else
                                 ' Non-numeric content keeps "{Img" literally and resumes just
