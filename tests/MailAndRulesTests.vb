@@ -4,15 +4,15 @@
         Agent().SaveSmtpSettings("127.0.0.1", 2525, "", Nothing, "reports@localhost")
     End Sub
 
-    <Test()> Public Sub S5_MailedReportArrivesAsMhtAttachment()
-        Dim report As Report = RunJob(SaveJob("S5 mail", Sub(j) j.IncludeGraphs = True))
+    <Test()> Public Sub MailedReportArrivesAsMhtAttachment()
+        Dim report As Report = RunJob(SaveJob("Mailed report", Sub(j) j.IncludeGraphs = True))
         Dim smtp As New SmtpListener()
         Agent().SaveSmtpSettings("127.0.0.1", smtp.Port, "", Nothing, "reports@localhost")
         Try
             Agent().SendReport(report.ReportId, "one@example.org;two@example.org")
             Dim mail As String = smtp.Conversation(20)
             StringAssert.Contains("<two@example.org>", mail)
-            StringAssert.Contains("S5 mail", mail)
+            StringAssert.Contains("Mailed report", mail)
             Dim attachment As String = Text.RegularExpressions.Regex.Match(mail, "name=.*?\.mht.*?\n\s*\n([A-Za-z0-9+/=\s]+)", Text.RegularExpressions.RegexOptions.Singleline).Groups(1).Value
             Dim mht As String = Text.Encoding.UTF8.GetString(Convert.FromBase64String(Text.RegularExpressions.Regex.Replace(attachment, "\s", "")))
             StringAssert.Contains("Content-Type: multipart/related", mht)
@@ -23,8 +23,8 @@
         End Try
     End Sub
 
-    <Test()> Public Sub S5_NotConfiguredSmtpIsAClearError()
-        Dim report As Report = RunJob(SaveJob("S5 no smtp"))
+    <Test()> Public Sub NotConfiguredSmtpIsAClearError()
+        Dim report As Report = RunJob(SaveJob("No smtp"))
         Agent().SaveSmtpSettings("", 25, "", Nothing, "reports@localhost")
         Try
             Dim ex As MyException = Assert.Throws(Of MyException)(Sub() Agent().SendReport(report.ReportId, "one@example.org"))
@@ -93,7 +93,7 @@
 
 End Class
 
-''' <summary>S6 through the stand-in's error mapping: PostgreSQL's disk_full arrives as SQL Server error 1105.</summary>
+''' <summary>A full database through the stand-in's error mapping: PostgreSQL's disk_full arrives as SQL Server error 1105.</summary>
 <TestFixture()> Public Class DatabaseFullTests
 
     ''' <summary>Runs PostgreSQL's own SQL (no T-SQL) on the service's database, or another one.</summary>
@@ -108,21 +108,21 @@ End Class
         End Using
     End Sub
 
-    <Test()> Public Sub S6_FullDatabaseDeletesOldestStatsAndRetriesOnce()
+    <Test()> Public Sub FullDatabaseDeletesOldestStatsAndRetriesOnce()
         ClearStats(#1/1/2001#, #1/2/2001#)
         For i As Integer = 0 To 39
             AddStats(#1/1/2001#.AddMinutes(i), "10.0.0.1", 1)
         Next
         Dim total As Integer = CInt(Sql("SELECT COUNT(*) AS N FROM Stats").Rows(0)("N"))
-        Dim job As ReportJob = SaveJob("S6 full")
+        Dim job As ReportJob = SaveJob("Database full")
         ' The first insert of a report for this job fails as a full disk would; the retry succeeds.
-        Psql("CREATE SEQUENCE s6_seq; CREATE FUNCTION s6_full() RETURNS trigger LANGUAGE plpgsql AS $$ BEGIN " &
-             "IF NEW.reportjobname = 'S6 full' AND nextval('s6_seq') = 1 THEN RAISE EXCEPTION 'could not extend file' USING ERRCODE = 'disk_full'; END IF; RETURN NEW; END $$; " &
-             "CREATE TRIGGER s6_full BEFORE INSERT ON reports FOR EACH ROW EXECUTE FUNCTION s6_full();")
+        Psql("CREATE SEQUENCE full_seq; CREATE FUNCTION full_disk() RETURNS trigger LANGUAGE plpgsql AS $$ BEGIN " &
+             "IF NEW.reportjobname = 'Database full' AND nextval('full_seq') = 1 THEN RAISE EXCEPTION 'could not extend file' USING ERRCODE = 'disk_full'; END IF; RETURN NEW; END $$; " &
+             "CREATE TRIGGER full_disk BEFORE INSERT ON reports FOR EACH ROW EXECUTE FUNCTION full_disk();")
         Try
             Agent().ReportJobs_RunNow(job.Id)
         Finally
-            Psql("DROP TRIGGER s6_full ON reports; DROP FUNCTION s6_full(); DROP SEQUENCE s6_seq;")
+            Psql("DROP TRIGGER full_disk ON reports; DROP FUNCTION full_disk(); DROP SEQUENCE full_seq;")
         End Try
         Assert.That(Agent().Reports_GetAll().Count(Function(r) r.ReportJobId = job.Id), Iz.EqualTo(1))
         Assert.That(CInt(Sql("SELECT COUNT(*) AS N FROM Stats WHERE PeriodStartTimeGMT < @1", #1/2/2001#).Rows(0)("N")), Iz.EqualTo(Math.Max(0, 40 - total \ 20)))

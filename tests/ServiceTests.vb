@@ -11,18 +11,18 @@ Imports System.Security.Principal
         Return Agent().GetReportHtml(report.ReportId, images)
     End Function
 
-    <Test()> Public Sub S1_RestartResumesReportLeftRunning()
-        Dim job As ReportJob = SaveJob("S1 resume")
+    <Test()> Public Sub RestartResumesReportLeftRunning()
+        Dim job As ReportJob = SaveJob("Resume")
         Dim id As Integer
         RestartService(Sub()
                            Sql("INSERT INTO Reports (Status, GenerationStarted, ReportJobId, ReportJobName, PeriodFrom, PeriodTo, WantedData, IncludeGraphs, FirstDayOfWeek, ScheduledRun) " &
-                               "VALUES (0, @1, @2, 'S1 resume', @3, @4, 7, 0, 1, 0)", Date.Now, job.Id, #1/1/2026#, #1/3/2026#)
+                               "VALUES (0, @1, @2, 'Resume', @3, @4, 7, 0, 1, 0)", Date.Now, job.Id, #1/1/2026#, #1/3/2026#)
                            id = CInt(Sql("SELECT MAX(ReportId) AS Id FROM Reports").Rows(0)("Id"))
                        End Sub)
         Assert.That(WaitForReport(id).Status, Iz.EqualTo(ReportStatus.Succeeded))
     End Sub
 
-    <Test()> Public Sub S1_StartsWithoutDatabaseSettingsAndLogsWhy()
+    <Test()> Public Sub StartsWithoutDatabaseSettingsAndLogsWhy()
         Dim started As Date = Date.Now
         Agent().SaveDatabaseSettings("", 1433, "BWReports", False, "bwreports", Nothing)
         Try
@@ -41,18 +41,18 @@ Imports System.Security.Principal
         Assert.That(Agent().GetPropValue("DBSchemaVersion"), Iz.EqualTo("1"))
     End Sub
 
-    <Test()> Public Sub S2_DueScheduledJobMakesScheduledReportAndMovesNextRun()
+    <Test()> Public Sub DueScheduledJobMakesScheduledReportAndMovesNextRun()
         Dim planned As Date = Date.Now.AddSeconds(2)
         planned = New Date(planned.Ticks - planned.Ticks Mod TimeSpan.TicksPerSecond)
-        Dim job As ReportJob = SaveJob("S2 scheduled", Sub(j)
-                                                          j.PeriodType = PeriodTypeEnum.DynamicPeriod
-                                                          j.DynamicPeriodDuration = 1
-                                                          j.DynamicPeriodTimeUnit = TimeUnitEnum.Day
-                                                          j.AutoGenerate = True
-                                                          j.NextPlannedGenerationDateTime = planned
-                                                          j.AutoGeneratePeriodDuration = 1
-                                                          j.AutoGeneratePeriodTimeUnit = TimeUnitEnum.Week
-                                                      End Sub)
+        Dim job As ReportJob = SaveJob("Scheduled", Sub(j)
+                                                       j.PeriodType = PeriodTypeEnum.DynamicPeriod
+                                                       j.DynamicPeriodDuration = 1
+                                                       j.DynamicPeriodTimeUnit = TimeUnitEnum.Day
+                                                       j.AutoGenerate = True
+                                                       j.NextPlannedGenerationDateTime = planned
+                                                       j.AutoGeneratePeriodDuration = 1
+                                                       j.AutoGeneratePeriodTimeUnit = TimeUnitEnum.Week
+                                                   End Sub)
         Dim until As Date = Date.Now.AddSeconds(30)
         Dim report As Report = Nothing
         Do While report Is Nothing AndAlso Date.Now < until
@@ -66,21 +66,21 @@ Imports System.Security.Principal
         Assert.That(Agent().ReportJobs_GetOne(job.Id).NextPlannedGenerationDateTime, Iz.EqualTo(planned.AddDays(7)))
     End Sub
 
-    <Test()> Public Sub S3_IpGroupingWithTopNAndOthers()
+    <Test()> Public Sub IpGroupingWithTopNAndOthers()
         ClearStats(#3/1/2025#, #3/2/2025#)
         AddStats(#3/1/2025 10:00:00 AM#, "10.0.0.1", 400)
         AddStats(#3/1/2025 11:00:00 AM#, "10.0.0.2", 300)
         AddStats(#3/1/2025 12:00:00 PM#, "10.0.0.3", 200)
         AddStats(#3/1/2025 1:00:00 PM#, "192.168.1.4", 100)
         AddStats(#3/1/2025 2:00:00 PM#, "10.0.0.3", 50)
-        Dim report As Report = RunJob("S3 ip", Sub(j)
-                                                    j.StaticPeriodFrom = #3/1/2025#
-                                                    j.StaticPeriodTo = #3/2/2025#
-                                                    j.WantedData = 1
-                                                    j.GroupingField = GroupingFieldEnum.ClientIP
-                                                    j.SortingField = SortingFieldEnum.GeneralTrafficIn
-                                                    j.ResultEntriesLimit = 2
-                                                End Sub)
+        Dim report As Report = RunJob("Ip grouping", Sub(j)
+                                                          j.StaticPeriodFrom = #3/1/2025#
+                                                          j.StaticPeriodTo = #3/2/2025#
+                                                          j.WantedData = 1
+                                                          j.GroupingField = GroupingFieldEnum.ClientIP
+                                                          j.SortingField = SortingFieldEnum.GeneralTrafficIn
+                                                          j.ResultEntriesLimit = 2
+                                                      End Sub)
         Assert.That(report.Status, Iz.EqualTo(ReportStatus.Succeeded), report.GenerationErrorMsg)
         Dim text As String = Html(report)
         StringAssert.Contains(">400<", RowWith(text, ">10.0.0.1<"))
@@ -91,16 +91,16 @@ Imports System.Security.Principal
         Assert.That(text.IndexOf(">10.0.0.1<"), Iz.LessThan(text.IndexOf(">10.0.0.2<")))
     End Sub
 
-    <Test()> Public Sub S3_DayGroupingFillsEmptyDays()
+    <Test()> Public Sub DayGroupingFillsEmptyDays()
         ClearStats(#4/1/2025#, #4/4/2025#)
         AddStats(#4/1/2025 10:00:00 AM#, "10.0.0.1", 100)
         AddStats(#4/3/2025 10:00:00 AM#, "10.0.0.1", 300)
-        Dim report As Report = RunJob("S3 day", Sub(j)
-                                                     j.StaticPeriodFrom = #4/1/2025#
-                                                     j.StaticPeriodTo = #4/4/2025#
-                                                     j.WantedData = 1
-                                                     j.GroupingField = GroupingFieldEnum.Day
-                                                 End Sub)
+        Dim report As Report = RunJob("Day grouping", Sub(j)
+                                                           j.StaticPeriodFrom = #4/1/2025#
+                                                           j.StaticPeriodTo = #4/4/2025#
+                                                           j.WantedData = 1
+                                                           j.GroupingField = GroupingFieldEnum.Day
+                                                       End Sub)
         Assert.That(report.Status, Iz.EqualTo(ReportStatus.Succeeded), report.GenerationErrorMsg)
         Dim text As String = Html(report)
         StringAssert.Contains(">100<", RowWith(text, ">" & #4/1/2025#.ToString("d") & "<"))
@@ -108,7 +108,7 @@ Imports System.Security.Principal
         StringAssert.Contains(">300<", RowWith(text, ">" & #4/3/2025#.ToString("d") & "<"))
     End Sub
 
-    <Test()> Public Sub S3_UserGroupingResolvesSids()
+    <Test()> Public Sub UserGroupingResolvesSids()
         Dim known As New SecurityIdentifier("S-1-5-21-10-20-30-1001"), unknown As New SecurityIdentifier("S-1-5-21-10-20-30-1002")
         Dim knownBytes(known.BinaryLength - 1) As Byte, unknownBytes(unknown.BinaryLength - 1) As Byte
         known.GetBinaryForm(knownBytes, 0)
@@ -119,13 +119,13 @@ Imports System.Security.Principal
         AddStats(#5/1/2025 10:00:00 AM#, "10.0.0.1", 100, knownBytes)
         AddStats(#5/1/2025 11:00:00 AM#, "10.0.0.2", 200, unknownBytes)
         AddStats(#5/1/2025 12:00:00 PM#, "10.0.0.3", 300, System.Text.Encoding.Unicode.GetBytes("bob"))
-        Dim report As Report = RunJob("S3 user", Sub(j)
-                                                      j.StaticPeriodFrom = #5/1/2025#
-                                                      j.StaticPeriodTo = #5/2/2025#
-                                                      j.WantedData = 1
-                                                      j.GroupingField = GroupingFieldEnum.ClientUserName
-                                                      j.SortingField = SortingFieldEnum.ClientUserName
-                                                  End Sub)
+        Dim report As Report = RunJob("User grouping", Sub(j)
+                                                            j.StaticPeriodFrom = #5/1/2025#
+                                                            j.StaticPeriodTo = #5/2/2025#
+                                                            j.WantedData = 1
+                                                            j.GroupingField = GroupingFieldEnum.ClientUserName
+                                                            j.SortingField = SortingFieldEnum.ClientUserName
+                                                        End Sub)
         Assert.That(report.Status, Iz.EqualTo(ReportStatus.Succeeded), report.GenerationErrorMsg)
         Dim text As String = Html(report)
         StringAssert.Contains(">100<", RowWith(text, "EXAMPLE\alice"))
@@ -133,12 +133,12 @@ Imports System.Security.Principal
         StringAssert.Contains(">300<", RowWith(text, ">bob<"))
     End Sub
 
-    <Test()> Public Sub S3_EveryGroupingGivesTheSameTotal()
+    <Test()> Public Sub EveryGroupingGivesTheSameTotal()
         ClearStats(#9/1/2025#, #9/3/2025#)
         AddStats(#9/1/2025 10:00:00 AM#, "10.0.0.1", 700, System.Text.Encoding.Unicode.GetBytes("ann"))
         AddStats(#9/2/2025 11:55:00 PM#, "10.0.0.2", 600, sent:=5)
         For Each grouping As GroupingFieldEnum In [Enum].GetValues(GetType(GroupingFieldEnum))
-            Dim report As Report = RunJob("S3 every " & grouping.ToString(), Sub(j)
+            Dim report As Report = RunJob("Grouping " & grouping.ToString(), Sub(j)
                                                                                   j.StaticPeriodFrom = #9/1/2025#
                                                                                   j.StaticPeriodTo = #9/3/2025#
                                                                                   j.WantedData = 1
@@ -152,17 +152,17 @@ Imports System.Security.Principal
         Next
     End Sub
 
-    <Test()> Public Sub S4_RenderedReportHasGraphImages()
+    <Test()> Public Sub RenderedReportHasGraphImages()
         ClearStats(#6/1/2025#, #6/2/2025#)
         AddStats(#6/1/2025 6:00:00 AM#, "10.0.0.1", 1000, sent:=500)
-        Dim report As Report = RunJob("S4 graphs", Sub(j)
-                                                        j.StaticPeriodFrom = #6/1/2025#
-                                                        j.StaticPeriodTo = #6/2/2025#
-                                                        j.WantedData = 3
-                                                        j.GroupingField = GroupingFieldEnum.ClientIP
-                                                        j.SortingField = SortingFieldEnum.ClientIP
-                                                        j.IncludeGraphs = True
-                                                    End Sub)
+        Dim report As Report = RunJob("Graphs", Sub(j)
+                                                     j.StaticPeriodFrom = #6/1/2025#
+                                                     j.StaticPeriodTo = #6/2/2025#
+                                                     j.WantedData = 3
+                                                     j.GroupingField = GroupingFieldEnum.ClientIP
+                                                     j.SortingField = SortingFieldEnum.ClientIP
+                                                     j.IncludeGraphs = True
+                                                 End Sub)
         Dim images() As ReportImage = Nothing
         Dim text As String = Agent().GetReportHtml(report.ReportId, images)
         ' Two figures for the item row and the total row.

@@ -22,16 +22,16 @@ Imports System.Text.RegularExpressions
         Return b
     End Function
 
-    <Test()> Public Sub W1_JobListShowsSortsAndExpands()
-        Dim job As ReportJob = SaveJob("W1 job " & Guid.NewGuid().ToString("N"), Sub(j)
-                                                                                   j.PeriodType = PeriodTypeEnum.DynamicPeriod
-                                                                                   j.DynamicPeriodDuration = 3
-                                                                                   j.DynamicPeriodTimeUnit = TimeUnitEnum.Day
-                                                                                   j.AutoGenerate = True
-                                                                                   j.NextPlannedGenerationDateTime = Date.Now.AddDays(30)
-                                                                                   j.AutoGeneratePeriodDuration = 2
-                                                                                   j.AutoGeneratePeriodTimeUnit = TimeUnitEnum.Week
-                                                                               End Sub)
+    <Test()> Public Sub JobListShowsSortsAndExpands()
+        Dim job As ReportJob = SaveJob("Listed job " & Guid.NewGuid().ToString("N"), Sub(j)
+                                                                                       j.PeriodType = PeriodTypeEnum.DynamicPeriod
+                                                                                       j.DynamicPeriodDuration = 3
+                                                                                       j.DynamicPeriodTimeUnit = TimeUnitEnum.Day
+                                                                                       j.AutoGenerate = True
+                                                                                       j.NextPlannedGenerationDateTime = Date.Now.AddDays(30)
+                                                                                       j.AutoGeneratePeriodDuration = 2
+                                                                                       j.AutoGeneratePeriodTimeUnit = TimeUnitEnum.Week
+                                                                                   End Sub)
         Dim report As Report = RunJob(job)
         Dim b As New Browser()
         Dim row As String = RowWith(b.Get("Default.aspx"), job.Name)
@@ -44,13 +44,13 @@ Imports System.Text.RegularExpressions
         StringAssert.DoesNotContain("ReportItemRow", b.Html)
         b.Click(">" & job.Name & "<", "ExpandCollapseBtn")
         StringAssert.Contains("ViewReport.aspx?ReportId=" & report.ReportId, b.Html)
-        Dim unrun As ReportJob = SaveJob("W1 unrun " & Guid.NewGuid().ToString("N"))
+        Dim unrun As ReportJob = SaveJob("Unrun job " & Guid.NewGuid().ToString("N"))
         b.Get("Default.aspx")
         b.Click(">" & unrun.Name & "<", "ExpandCollapseBtn")
         StringAssert.Contains("No reports were generated yet.", RowWith(b.Html.Substring(b.Html.IndexOf(unrun.Name)), "No reports"))
     End Sub
 
-    <Test()> Public Sub W1_EmptyDatabaseShowsNoItemsRow()
+    <Test()> Public Sub EmptyDatabaseShowsNoItemsRow()
         DatabaseFullTests.Psql("DROP DATABASE IF EXISTS bwreportsempty WITH (FORCE); CREATE DATABASE bwreportsempty;", "postgres")
         Dim apply As Process = Process.Start("dotnet", "stubs/SqlServer/bin/Debug/net10.0/SqlServerStandIn.dll --pg ""Host=127.0.0.1;Username=bwreports;Password=Reports-1"" --database BWReportsEmpty --script BWReportsSvc/src/Database.sql")
         apply.WaitForExit()
@@ -62,7 +62,7 @@ Imports System.Text.RegularExpressions
         End Try
     End Sub
 
-    <Test()> Public Sub W1_NewerVersionShowsNoticeInHeader()
+    <Test()> Public Sub NewerVersionShowsNoticeInHeader()
         Sql("DELETE FROM Props WHERE PropName = 'LatestBWReportsAppsVersion'")
         Sql("INSERT INTO Props (PropName, PropValue) VALUES ('LatestBWReportsAppsVersion', '1.10')")
         Try
@@ -74,8 +74,8 @@ Imports System.Text.RegularExpressions
         End Try
     End Sub
 
-    <Test()> Public Sub W2_JobRowActions()
-        Dim job As ReportJob = SaveJob("W2 job " & Guid.NewGuid().ToString("N"))
+    <Test()> Public Sub JobRowActions()
+        Dim job As ReportJob = SaveJob("Row actions job " & Guid.NewGuid().ToString("N"))
         Dim b As New Browser()
         b.Get("Default.aspx")
         b.Click(">" & job.Name & "<", "CreateCopyBtn")
@@ -92,8 +92,8 @@ Imports System.Text.RegularExpressions
         StringAssert.DoesNotContain("Copy of " & job.Name, b.Html)
     End Sub
 
-    <Test()> Public Sub W3_ReportRowActionsFollowStatus()
-        Dim job As ReportJob = SaveJob("W3 job " & Guid.NewGuid().ToString("N"))
+    <Test()> Public Sub ReportRowActionsFollowStatus()
+        Dim job As ReportJob = SaveJob("Report actions job " & Guid.NewGuid().ToString("N"))
         Dim report As Report = RunJob(job)
         Sql("UPDATE Reports SET Status = 2, GenerationErrorMsg = 'broken' WHERE ReportId = @1", report.ReportId)
         Dim b As Browser = Expanded(job)
@@ -110,8 +110,8 @@ Imports System.Text.RegularExpressions
         Assert.That(Agent().Reports_GetAll().Any(Function(r) r.ReportId = report.ReportId), [Is].False)
     End Sub
 
-    <Test()> Public Sub W3_W4_EmailFromReportRowAndJobRow()
-        Dim job As ReportJob = SaveJob("W4 job " & Guid.NewGuid().ToString("N"))
+    <Test()> Public Sub EmailFromReportRowAndJobRow()
+        Dim job As ReportJob = SaveJob("Mailed job " & Guid.NewGuid().ToString("N"))
         Dim report As Report = RunJob(job)
         Try
             Dim smtp As New SmtpListener()
@@ -139,15 +139,15 @@ Imports System.Text.RegularExpressions
         End Try
     End Sub
 
-    <Test()> Public Sub W5_ViewReportServesHtmlAndImages()
+    <Test()> Public Sub ViewReportServesHtmlAndImages()
         ClearStats(#8/1/2025#, #8/2/2025#)
         AddStats(#8/1/2025 6:00:00 AM#, "10.0.0.1", 1000)
-        Dim report As Report = RunJob(SaveJob("W5 job", Sub(j)
-                                                             j.StaticPeriodFrom = #8/1/2025#
-                                                             j.StaticPeriodTo = #8/2/2025#
-                                                             j.WantedData = 1
-                                                             j.IncludeGraphs = True
-                                                         End Sub))
+        Dim report As Report = RunJob(SaveJob("Viewed job", Sub(j)
+                                                                 j.StaticPeriodFrom = #8/1/2025#
+                                                                 j.StaticPeriodTo = #8/2/2025#
+                                                                 j.WantedData = 1
+                                                                 j.IncludeGraphs = True
+                                                             End Sub))
         Dim b As New Browser()
         Dim page As String = b.Get("ViewReport.aspx?ReportId=" & report.ReportId)
         StringAssert.Contains("src=""ViewReport.aspx?ReportId=" & report.ReportId & "&ImageId=0""", page)
@@ -159,8 +159,8 @@ Imports System.Text.RegularExpressions
         Assert.That(b.Status, Iz.EqualTo(404))
     End Sub
 
-    <Test()> Public Sub W6_CreateThenEditJob()
-        Dim name As String = "W6 job " & Guid.NewGuid().ToString("N")
+    <Test()> Public Sub CreateThenEditJob()
+        Dim name As String = "Edited job " & Guid.NewGuid().ToString("N")
         Dim b As New Browser()
         b.Get("ReportJobProperties.aspx?id=new")
         b.PostBack("GroupByRB", Fields("Grouping", "GroupByRB", "IncludedDataCBL$0", "0", "IncludedDataCBL$2", "2"))
@@ -197,8 +197,8 @@ Imports System.Text.RegularExpressions
         StringAssert.EndsWith("Default.aspx", b.Url.ToString())
     End Sub
 
-    <Test()> Public Sub W6_StaticPeriodEndingBeforeItStartsIsRefused()
-        Dim name As String = "W6 refused " & Guid.NewGuid().ToString("N")
+    <Test()> Public Sub StaticPeriodEndingBeforeItStartsIsRefused()
+        Dim name As String = "Refused job " & Guid.NewGuid().ToString("N")
         Dim b As New Browser()
         b.Get("ReportJobProperties.aspx?id=new")
         b.Click("SaveBtn", "SaveBtn", Fields("ReportJobNameTxt", name, "StaticPeriodFromTxt", "02/05/2025", "StaticPeriodToTxt", "02/03/2025", "IncludedDataCBL$0", "0"))
@@ -207,12 +207,12 @@ Imports System.Text.RegularExpressions
         Assert.That(JobNamed(name), [Is].Null)
     End Sub
 
-    <Test()> Public Sub W6_ValidatorRules()
+    <Test()> Public Sub ValidatorRules()
         Dim b As New Browser()
         b.Get("ReportJobProperties.aspx?id=new")
         ' A time grouping over 60 days by hour gives 1464 entries: too many; by day it is fine.
         b.PostBack("GroupByRB", Fields("Grouping", "GroupByRB", "IncludedDataCBL$0", "0"))
-        Dim common As Dictionary(Of String, String) = Fields("ReportJobNameTxt", "W6 rules", "StaticPeriodFromTxt", "01/01/2025", "StaticPeriodToTxt", "03/01/2025", "GroupByDDL", "6")
+        Dim common As Dictionary(Of String, String) = Fields("ReportJobNameTxt", "Rules job", "StaticPeriodFromTxt", "01/01/2025", "StaticPeriodToTxt", "03/01/2025", "GroupByDDL", "6")
         b.Click("SaveBtn", "SaveBtn", common)
         Dim visible As String = Regex.Replace(b.Html, "<span[^>]*display:none[^>]*>[^<]*</span>", "")
         StringAssert.Contains("more than 1000 entries", visible)
@@ -224,10 +224,10 @@ Imports System.Text.RegularExpressions
         b.PostBack("Generation", Fields("Generation", "AutoGenerationRB", "AutoGenerateNextRunDateTxt", "01/01/2020", "AutoGenerateNextRunTimeTxt", "10:00"))
         StringAssert.Contains("The next run must not be in the past.", Regex.Replace(b.Html, "<span[^>]*display:none[^>]*>[^<]*</span>", ""))
         ' A stored schedule in the past (not yet run) may be kept as it is, but not moved to another past time.
-        Dim past As ReportJob = SaveJob("W6 past " & Guid.NewGuid().ToString("N"), Sub(j)
-                                                                                      j.AutoGenerate = True
-                                                                                      j.NextPlannedGenerationDateTime = Date.Now.AddDays(1)
-                                                                                  End Sub)
+        Dim past As ReportJob = SaveJob("Past job " & Guid.NewGuid().ToString("N"), Sub(j)
+                                                                                       j.AutoGenerate = True
+                                                                                       j.NextPlannedGenerationDateTime = Date.Now.AddDays(1)
+                                                                                   End Sub)
         Sql("UPDATE ReportJobs SET NextPlannedGenerationDateTime = @1 WHERE Id = @2", #1/1/2020 10:00:00 AM#, past.Id)
         b.Get("ReportJobProperties.aspx?id=" & past.Id)
         StringAssert.DoesNotContain("The next run must not be in the past.", Regex.Replace(b.Html, "<span[^>]*display:none[^>]*>[^<]*</span>", ""))
@@ -235,7 +235,7 @@ Imports System.Text.RegularExpressions
         StringAssert.Contains("The next run must not be in the past.", Regex.Replace(b.Html, "<span[^>]*display:none[^>]*>[^<]*</span>", ""))
     End Sub
 
-    <Test()> Public Sub W6_SortOrderMovesClickedColumnFirst()
+    <Test()> Public Sub SortOrderMovesClickedColumnFirst()
         Dim b As New Browser()
         b.Get("Default.aspx")
         b.Click("class=""header""", "ctl00$ctl03")
@@ -247,7 +247,7 @@ Imports System.Text.RegularExpressions
         Assert.That(b.Cookie("Default.aspx"), Iz.EqualTo("NextRun ASC, Name DESC"))
     End Sub
 
-    <Test()> Public Sub W7_ConfigurationTestsAndAppliesSettings()
+    <Test()> Public Sub ConfigurationTestsAndAppliesSettings()
         Dim b As New Browser()
         b.Get("Configuration.aspx")
         StringAssert.Contains("value=""(password)""", b.Html)
@@ -277,7 +277,7 @@ Imports System.Text.RegularExpressions
         Assert.That(Agent().ReportJobs_GetAll(), [Is].Not.Empty)
     End Sub
 
-    <Test()> Public Sub W8_BadJobIdShowsErrorPage()
+    <Test()> Public Sub BadJobIdShowsErrorPage()
         Dim b As New Browser()
         StringAssert.Contains("<span id=""ErrMsgSpan"">Report Job not found.</span>", b.Get("ReportJobProperties.aspx?id=999999"))
         StringAssert.Contains("<span id=""ErrMsgSpan"">Incorrect parameter.</span>", b.Get("ReportJobProperties.aspx?id=abc"))
