@@ -30,11 +30,8 @@ Class MySqlConnection
     End Sub
 
     Public Function CreateCommand() As SqlCommand
-        Dim cmd As SqlCommand
         ' Commands carry no transaction; callers must still call Close.
-        cmd = myConn.CreateCommand
-
-        Return cmd
+        Return myConn.CreateCommand
     End Function
 
     Public Sub Close()
